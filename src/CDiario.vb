@@ -63,7 +63,7 @@ Public Class CDiario
             Dim rowsAffected As Integer
             If conn1 Is Nothing Then
                 connOpened = True
-                conn1 = New OleDbConnection(u.CadenaConexion(""))
+                conn1 = New OleDbConnection(u.sconncontajunfor(""))
                 conn1.Open()
             End If
 
@@ -270,7 +270,7 @@ Public Class CDiario
         Dim conn As OleDbConnection = Nothing
         Dim deletedRows As Integer = 0
         Try
-            conn = New OleDbConnection(u.CadenaConexion(""))
+            conn = New OleDbConnection(u.sconncontajunfor(""))
             conn.Open()
 
             Dim sqlDeleteDiario As String = "DELETE FROM Diario WHERE Asiento=? AND Empresa=?;"
@@ -403,7 +403,7 @@ Public Class CDiario
         Dim listDiarios As New ComponentModel.BindingList(Of CDiario)
         Try
             Dim dataAdapter As New OleDbDataAdapter
-            conn = New OleDbConnection(u.CadenaConexion(""))
+            conn = New OleDbConnection(u.sconncontajunfor(""))
             conn.Open()
 
             Dim dataAdapterEmpresas As New OleDbDataAdapter
@@ -546,7 +546,7 @@ Public Class CDiario
         e1 = ""
         Try
             Dim dataAdapter As New OleDbDataAdapter
-            conn = New OleDbConnection(u.CadenaConexion(""))
+            conn = New OleDbConnection(u.sconncontajunfor(""))
             conn.Open()
 
             Dim dataAdapterEmpresas As New OleDbDataAdapter
@@ -767,7 +767,7 @@ Public Class CDiario
         Dim ultAsiento As Integer = 0
         Try
             Dim dataAdapter As New OleDbDataAdapter
-            conn = New OleDbConnection(u.CadenaConexion(""))
+            conn = New OleDbConnection(u.sconncontajunfor(""))
             conn.Open()
 
             Dim dataAdapterEmpresas As New OleDbDataAdapter
@@ -840,7 +840,7 @@ Public Class CDiario
             End If
 
             Dim dataAdapter As New OleDbDataAdapter
-            conn = New OleDbConnection(u.CadenaConexion(""))
+            conn = New OleDbConnection(u.sconncontajunfor(""))
             conn.Open()
 
             'Obtenemos la última factura de este tipo (Emitidas 4770000 4779999 <> Recibidas 4720000 4729999)
@@ -1225,7 +1225,7 @@ Public Class CDiario
         Dim updatedRows As Integer = 0
 
         Try
-            conn = New OleDbConnection(u.CadenaConexion(""))
+            conn = New OleDbConnection(u.sconncontajunfor(""))
             conn.Open()
             ' One transaction for the whole file, so a failing line undoes every line written
             ' before it.
@@ -1404,7 +1404,7 @@ Public Class CDiario
         Dim ret As Boolean = False
         Try
             sErr = ""
-            conn = New OleDbConnection(u.CadenaConexion(""))
+            conn = New OleDbConnection(u.sconncontajunfor(""))
             conn.Open()
             trans = conn.BeginTransaction(System.Data.IsolationLevel.ReadUncommitted)
 
@@ -1443,7 +1443,7 @@ Public Class CDiario
         Dim ret As Boolean = False
         Try
             sErr = ""
-            conn = New OleDbConnection(u.CadenaConexion(""))
+            conn = New OleDbConnection(u.sconncontajunfor(""))
             conn.Open()
             dataset = New DataSet()
 
@@ -1516,7 +1516,7 @@ Public Class CDiario
             conn.Close()
 
             '2ª fase de renumeración.
-            conn = New OleDbConnection(u.CadenaConexion(""))
+            conn = New OleDbConnection(u.sconncontajunfor(""))
             conn.Open()
             dataset = New DataSet()
 
@@ -1606,7 +1606,7 @@ salir3:
 
         'Conectamos y traemos los asientos
         Dim conn As OleDbConnection = Nothing
-        conn = New OleDbConnection(u.CadenaConexion(""))
+        conn = New OleDbConnection(u.sconncontajunfor(""))
         conn.Open()
         Dim dataset As New DataSet()
 
@@ -1703,7 +1703,7 @@ salir2:
         Dim ret As Boolean = False
         Try
             sErr = ""
-            conn = New OleDbConnection(u.CadenaConexion(""))
+            conn = New OleDbConnection(u.sconncontajunfor(""))
             conn.Open()
             Dim dataset As New DataSet()
 
@@ -2206,7 +2206,7 @@ salir:
         totalAfectados = 0
         Try
             sErr = ""
-            conn = New OleDbConnection(u.CadenaConexion(""))
+            conn = New OleDbConnection(u.sconncontajunfor(""))
             conn.Open()
             selection = "DELETE FROM [Diario] " & _
                     " WHERE Empresa=" & numEmp.ToString &

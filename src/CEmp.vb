@@ -32,7 +32,7 @@ Public Class CEmp
 
         Try
 
-            conn = New Data.OleDb.OleDbConnection(u.ConnectionString(""))
+            conn = New Data.OleDb.OleDbConnection(u.sconncontajunfor(""))
             conn.Open()
 
             ' Runs at most twice. An UPDATE that matches no row switches the state to isNew, so
@@ -440,7 +440,7 @@ Public Class CEmp
             Try
 
                 Dim da As New OleDbDataAdapter
-            conn = New OleDbConnection(u.ConnectionString(mappath))
+            conn = New OleDbConnection(u.sconncontajunfor(mappath))
                 conn.Open()
 
                 Dim ocmd As New OleDbDataAdapter

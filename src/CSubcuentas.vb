@@ -51,7 +51,7 @@ Public Class CSubcuentas
             If objConn Is Nothing Then
                 trIsNothing = False
 
-                objConn = New System.Data.OleDb.OleDbConnection(u.GetDefaultConnectString(""))
+                objConn = New System.Data.OleDb.OleDbConnection(u.sconncontajunfor(""))
                 objConn.Open()
 
             End If
@@ -358,7 +358,7 @@ FinFn:
 
             Dim objDA As OleDbDataAdapter = New OleDbDataAdapter()
 
-            objConn = New System.Data.OleDb.OleDbConnection(u.GetDefaultConnectString(""))
+            objConn = New System.Data.OleDb.OleDbConnection(u.sconncontajunfor(""))
             objConn.Open()
 
 
@@ -470,7 +470,7 @@ FinFn:
 
             Dim objDA As OleDbDataAdapter = New OleDbDataAdapter()
 
-            objConn = New System.Data.OleDb.OleDbConnection(u.GetDefaultConnectString(""))
+            objConn = New System.Data.OleDb.OleDbConnection(u.sconncontajunfor(""))
             objConn.Open()
 
             Dim objDa1 As OleDbDataAdapter = New System.Data.OleDb.OleDbDataAdapter
@@ -609,7 +609,7 @@ FinFn:
 
             Dim objDA As OleDbDataAdapter = New OleDbDataAdapter()
 
-            objConn = New System.Data.OleDb.OleDbConnection(u.GetDefaultConnectString(""))
+            objConn = New System.Data.OleDb.OleDbConnection(u.sconncontajunfor(""))
             objConn.Open()
 
             Dim objDa1 As OleDbDataAdapter = New System.Data.OleDb.OleDbDataAdapter
@@ -817,7 +817,7 @@ FinFn:
 
         Try
 
-            objConn = New System.Data.OleDb.OleDbConnection(u.GetDefaultConnectString(""))
+            objConn = New System.Data.OleDb.OleDbConnection(u.sconncontajunfor(""))
             objConn.Open()
 
 
@@ -895,7 +895,7 @@ next1:
 
         Try
 
-            objConn = New System.Data.OleDb.OleDbConnection(u.GetDefaultConnectString(""))
+            objConn = New System.Data.OleDb.OleDbConnection(u.sconncontajunfor(""))
             objConn.Open()
 
             Dim instruc As String = "SELECT Subcuenta, sum(Debe) AS TotDebe,sum(Haber) AS TotHaber" & _
@@ -1155,7 +1155,7 @@ next1:
 
             Dim objDA As OleDbDataAdapter = New OleDbDataAdapter()
 
-            objConn = New System.Data.OleDb.OleDbConnection(u.GetDefaultConnectString(""))
+            objConn = New System.Data.OleDb.OleDbConnection(u.sconncontajunfor(""))
             objConn.Open()
 
             Dim objDa1 As OleDbDataAdapter = New System.Data.OleDb.OleDbDataAdapter
@@ -1249,7 +1249,7 @@ FinFn:
 
             lenLine = pos
 
-            objConn = New System.Data.OleDb.OleDbConnection(u.GetDefaultConnectString(""))
+            objConn = New System.Data.OleDb.OleDbConnection(u.sconncontajunfor(""))
 
             objConn.Open()
 

@@ -49,8 +49,8 @@ Public Class CUsuario
     Public ReadOnly Property sRutaContaCynebex(Optional ByVal mappath As String = "") As String
         Get
             Dim aPath() As String
-            Dim sPath As String = System.Web.HttpContext.Current.Server.MapPath("\")
-            aPath = Split(sPath, "\")
+            Dim sPath As String = System.Web.HttpContext.Current.Server.MapPath("/")
+            aPath = Split(Replace(sPath, "/", "\"), "\")
 
             If Len(mappath) <> 0 Then
                 aPath = Split(mappath, "\")
@@ -262,7 +262,7 @@ Public Class CUsuario
 
         Public Shared ReadOnly Property sRutaFraContaUsers() As String
             Get
-                Dim sPath As String = System.Web.HttpContext.Current.Server.MapPath("\")
+                Dim sPath As String = System.Web.HttpContext.Current.Server.MapPath("/")
 
                 sPath = sPath & "\..\database\Solvavio"
 

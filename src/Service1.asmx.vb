@@ -152,7 +152,7 @@ Public Function GetRutaContaCynebex(usuario As CUsuario) As String
     Try
       If Not CUsuario.getPermisosContaCynebex(usuario) Then Throw New Exception("Usuario o contrasenya no válido.")
 
-            Dim stmp() As String = Split(usuario.sConnContaCynebex, "=")
+            Dim stmp() As String = Split(usuario.sconncontajunfor, "=")
             Dim ContaCynebexPath As String = stmp(stmp.Length - 1)
       Dim sourceStream As New FileStream(ContaCynebexPath, FileMode.Open, FileAccess.Read)
       cDwn.len=sourceStream.Length 
@@ -192,7 +192,7 @@ Public Function GetRutaContaCynebex(usuario As CUsuario) As String
 
         Try
             If Not CUsuario.getPermisosContaCynebex(usuario) Then Throw New Exception("Usuario o contrasenya no válido.")
-            Dim stmp() As String = Split(usuario.sConnContaCynebex, "=")
+            Dim stmp() As String = Split(usuario.sconncontajunfor, "=")
       Dim ContaCynebexPath As String = stmp(stmp.Length - 1)
 
       Dim filename As String =ContaCynebexPath
@@ -384,7 +384,7 @@ Public Function repararBasedeDatos(usuario As CUsuario, ByRef sErr As String) As
 Public Function getConnContaCynebex(ByRef usuario As CUsuario) As String
         Try
             If CUsuario.getPermisosContaCynebex(usuario) Then
-                Return usuario.sConnContaCynebex
+                Return usuario.sconncontajunfor
             End If
         Catch ex As Exception
             Throw New Exception(ex.ToString)
