@@ -148,9 +148,10 @@ Namespace Global.System.Data.OleDb
                     names(i) = reader.GetName(i)
                 Next
                 For i As Integer = 0 To names.Length - 1
-                    If Array.FindAll(names, Function(s) String.Equals(s, reader.GetName(i), StringComparison.OrdinalIgnoreCase)).Length > 1 Then
+                    Dim name As String = reader.GetName(i)
+                    If Array.FindAll(names, Function(s) String.Equals(s, name, StringComparison.OrdinalIgnoreCase)).Length > 1 Then
                         If schema Is Nothing Then schema = reader.GetSchemaTable()
-                        names(i) = schema.Rows(i)("BaseTableName") & "." & reader.GetName(i)
+                        names(i) = schema.Rows(i)("BaseTableName") & "." & name
                     End If
                     If Not table.Columns.Contains(names(i)) Then table.Columns.Add(names(i), GetType(Object))
                 Next
