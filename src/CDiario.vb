@@ -2268,10 +2268,28 @@ salir:
         Return ret
     End Function
     ''' <summary>
-    ''' Does nothing and always returns False; sErr is left untouched.
+    ''' Compacts and repairs the user's ledger database, the file that u.sRutaContaCynebex names:
+    ''' JRO's CompactDatabase writes a compacted copy beside it, which then takes the old file's
+    ''' place. True on success; on failure sErr holds the exception text and the result is False.
     ''' </summary>
     Public Shared Function repairDatabase(ByVal u As CUsuario, ByRef sErr As String) As Boolean
         Dim ret As Boolean = False
+        Try
+            sErr = ""
+            Dim sFile As String = u.sRutaContaCynebex
+            Dim sCompactada As String = sFile & ".compactada"
+            If IO.File.Exists(sCompactada) Then IO.File.Delete(sCompactada)
+
+            Dim jro As Object = CreateObject("JRO.JetEngine")
+            jro.CompactDatabase("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sFile, _
+                                "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sCompactada)
+
+            IO.File.Delete(sFile)
+            IO.File.Move(sCompactada, sFile)
+            ret = True
+        Catch ex As Exception
+            sErr = ex.ToString
+        End Try
         Return ret
     End Function
 End Class 'CDiario

@@ -119,12 +119,10 @@ Public Class CEmp
             If modificado = empMod.isNew Then
                 Dim strSQL As String
                 strSQL = "INSERT INTO [Empresas] " & _
-                        " (Empresa,Nombre,EjerCerrado,CIF,Provincia,CodPostal,Telefono,Fax,Moneda,ValorEnPesetas,AnyEjercicio) " & _
-                        " VALUES (?,?,?,?,?,?,?,?,?,?,?)"
+                        " (Empresa,Nombre,EjerCerrado,CIF,Domicilio,Poblacion,Provincia,CodPostal,Telefono,Fax,Moneda,ValorEnPesetas,AnyEjercicio) " & _
+                        " VALUES (?,?,?,?,?,?,?,?,?,?,?,?,?)"
                 Dim cmd As New OleDbCommand(strSQL)
-                ' Thirteen slots are filled to mirror the UPDATE layout, but the column list has
-                ' eleven placeholders. Slots 4 and 5 (Domicilio, Poblacion) are skipped below, so
-                ' both are never inserted.
+                ' Thirteen slots, one for each placeholder, in the order of the column list.
                 Dim colParam(12) As OleDbParameter
 
                 colParam(0) = New OleDbParameter("@Empresa", OleDb.OleDbType.Numeric)
@@ -168,11 +166,7 @@ Public Class CEmp
 
                 Dim i As Integer
                 For i = 0 To colParam.Length - 1
-                    ' Keeps the nine remaining values in the same order as the INSERT column list.
-                    ' Removing this filter would send thirteen values for eleven placeholders.
-                    If i <> 4 AndAlso i <> 5 Then
-                        cmd.Parameters.Add(colParam(i))
-                    End If
+                    cmd.Parameters.Add(colParam(i))
                 Next
                 cmd.Connection = conn
 
