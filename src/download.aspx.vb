@@ -20,6 +20,8 @@ Partial Class download
 
             origen = "Brinkster "
             brinkster(usuario)
+        Catch ex As Threading.ThreadAbortException
+            ' Response.End ends the page by aborting its thread: the abort goes on unwrapped.
         Catch ex As Exception
             Throw New Exception(ex.ToString)
         Finally
