@@ -1,0 +1,48 @@
+#!/usr/bin/env bash
+# Builds the service and its tests, serves a copy of the site as scripts/service.sh does, on fresh
+# databases made from the SQL scripts, and runs the tests from a network namespace of their own
+# (a veth pair, 169.254.77.1 and .2), so that the service sees a caller on another host, as its
+# users are. Ends everything it started. Needs root (ip netns), and port 8080 free.
+set -euo pipefail
+root=$(cd "$(dirname "$0")/.." && pwd)
+work=$(mktemp -d)
+ns=ccws-tests
+export DOTNET_NOLOGO=1 DOTNET_CLI_TELEMETRY_OPTOUT=1
+
+cleanup() {
+    bash "$root/scripts/service.sh" stop "$work" || true
+    ip netns del "$ns" 2>/dev/null || true
+    ip link del ccws-host 2>/dev/null || true
+    rm -rf "$work"
+}
+trap cleanup EXIT
+
+dotnet build "$root/src/ContaCynebexWebService.vbproj" -nologo -v q -clp:ErrorsOnly
+dotnet build "$root/tests/ContaCynebexWebService.Tests.vbproj" -nologo -v q -clp:ErrorsOnly
+
+mkdir -p "$work/src" "$work/database/Solvavio"
+cp -r "$root/src/." "$work/src/"
+db=$work/database/Solvavio
+sqlite3 "$db/WebFraContaUsers.mdb" < "$root/sql/WebFraContaUsers.sql"
+sqlite3 "$db/WebFraContaUsers.mdb" < "$root/tests/usuarios.sql"
+sqlite3 "$db/ContaCynebex.mdb" < "$root/sql/ContaCynebex.sql"
+sqlite3 "$db/Vacia.mdb" < "$root/sql/ContaCynebex.sql"
+bash "$root/scripts/service.sh" start "$work"
+
+ip netns add "$ns"
+ip link add ccws-host type veth peer name ccws-guest
+ip link set ccws-guest netns "$ns"
+ip addr add 169.254.77.1/30 dev ccws-host
+ip link set ccws-host up
+ip netns exec "$ns" ip addr add 169.254.77.2/30 dev ccws-guest
+ip netns exec "$ns" ip link set ccws-guest up
+ip netns exec "$ns" ip link set lo up
+
+status=0
+ip netns exec "$ns" env SERVICE_URL=http://169.254.77.1:8080 \
+    dotnet test "$root/tests/ContaCynebexWebService.Tests.vbproj" --no-build \
+    --logger "console;verbosity=normal" | tee "$work/test.log" || status=$?
+passed=$(sed -n 's/^ *Passed: *\([0-9]*\)$/\1/p' "$work/test.log" | tail -1)
+failed=$(sed -n 's/^ *Failed: *\([0-9]*\)$/\1/p' "$work/test.log" | tail -1)
+echo "tests: ${passed:-0} passed, ${failed:-0} failed"
+exit $status
