@@ -66,9 +66,10 @@ Namespace Global.System.Data.OleDb
         End Sub
 
         ''' <summary>
-        ''' SQLite knows no isolation levels such as ReadUncommitted: a plain (deferred) transaction begins.
+        ''' SQLite knows no isolation levels such as ReadUncommitted: whatever the level, a plain
+        ''' (deferred) transaction begins.
         ''' </summary>
-        Public Function BeginTransaction(ByVal isolationLevel As IsolationLevel) As OleDbTransaction
+        Public Function BeginTransaction(ByVal level As IsolationLevel) As OleDbTransaction
             Return New OleDbTransaction(Sqlite.BeginTransaction(IsolationLevel.ReadCommitted))
         End Function
     End Class

@@ -30,6 +30,7 @@ sqlite3 "$db/ContaCynebex.mdb" < "$root/sql/ContaCynebex.sql"
 sqlite3 "$db/Vacia.mdb" < "$root/sql/ContaCynebex.sql"
 bash "$root/scripts/service.sh" start "$work"
 
+ip netns del "$ns" 2>/dev/null || true  # left by a run that was cut short
 ip netns add "$ns"
 ip link add ccws-host type veth peer name ccws-guest
 ip link set ccws-guest netns "$ns"
