@@ -143,14 +143,16 @@ Namespace Global.System.Data.OleDb
             Dim table As DataTable = If(ds.Tables.Contains(srcTable), ds.Tables(srcTable), ds.Tables.Add(srcTable))
             Dim count As Integer = 0
             Using cmd As SqliteCommand = SelectCommand.ToSqlite(), reader As SqliteDataReader = cmd.ExecuteReader()
-                Dim names(reader.FieldCount - 1) As String
+                Dim plain(reader.FieldCount - 1) As String
+                Dim names(plain.Length - 1) As String
                 Dim schema As DataTable = Nothing
-                For i As Integer = 0 To names.Length - 1
-                    names(i) = reader.GetName(i)
+                For i As Integer = 0 To plain.Length - 1
+                    plain(i) = reader.GetName(i)
                 Next
                 For i As Integer = 0 To names.Length - 1
-                    Dim name As String = reader.GetName(i)
-                    If Array.FindAll(names, Function(s) String.Equals(s, name, StringComparison.OrdinalIgnoreCase)).Length > 1 Then
+                    Dim name As String = plain(i)
+                    names(i) = name
+                    If Array.FindAll(plain, Function(s) String.Equals(s, name, StringComparison.OrdinalIgnoreCase)).Length > 1 Then
                         If schema Is Nothing Then schema = reader.GetSchemaTable()
                         names(i) = schema.Rows(i)("BaseTableName") & "." & name
                     End If
