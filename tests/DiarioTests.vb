@@ -103,9 +103,13 @@ Public Class DiarioTests
         Return String.Concat(anchos.Select(Function(a, i) If(campos.ContainsKey(i), campos(i), "").PadRight(a)))
     End Function
 
+    Private Shared Function Argumentos(emp As Integer, moneda As String, lineas As String()) As XElement()
+        Return {Usuario(), <partidasFile><%= From l In lineas Select <string><%= l %></string> %></partidasFile>,
+                Arg("ultAsiento", 10), Arg("moneda", moneda), Arg("numEmp", emp), Arg("sErr", "")}
+    End Function
+
     Private Shared Function Importar(emp As Integer, moneda As String, ParamArray lineas As String()) As XElement
-        Return [Call]("ImportarDiarios", Usuario(), <partidasFile><%= From l In lineas Select <string><%= l %></string> %></partidasFile>,
-                      Arg("ultAsiento", 10), Arg("moneda", moneda), Arg("numEmp", emp), Arg("sErr", ""))
+        Return [Call]("ImportarDiarios", Argumentos(emp, moneda, lineas))
     End Function
 
     ' Asiento, fecha, subcuenta, concepto, factura; Debe and Haber in pesetas (4, 6) and in euros (27, 28).
@@ -134,8 +138,7 @@ Public Class DiarioTests
         Assert.Empty(Lineas(135))
 
         ' A field that is no number at all ends the import with a fault.
-        Assert.Contains("FormatException", Fault("ImportarDiarios", Usuario(), <partidasFile><string><%= LineaDiario() %></string><string><%= LineaDiario((2, "57X0000")) %></string></partidasFile>,
-                                                Arg("ultAsiento", 10), Arg("moneda", "Euros"), Arg("numEmp", 135), Arg("sErr", "")))
+        Assert.Contains("FormatException", Fault("ImportarDiarios", Argumentos(135, "Euros", {LineaDiario(), LineaDiario((2, "57X0000"))})))
         Assert.Empty(Lineas(135))
     End Sub
 End Class
