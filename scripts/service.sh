@@ -13,11 +13,20 @@ run=$base/run
 db=$base/database/Solvavio
 
 stop() {
+    local pids=() pid
     for name in nginx fastcgi; do
         if [ -f "$run/$name.pid" ]; then
-            kill "$(cat "$run/$name.pid")" 2>/dev/null || true
+            pid=$(cat "$run/$name.pid")
+            kill "$pid" 2>/dev/null && pids+=("$pid")
             rm -f "$run/$name.pid"
         fi
+    done
+    # Returns when they have ended (up to 30 s each), so that ports 8080 and 9123 are free again.
+    for pid in "${pids[@]}"; do
+        for _ in $(seq 300); do
+            kill -0 "$pid" 2>/dev/null || break
+            sleep 0.1
+        done
     done
 }
 
