@@ -38,12 +38,12 @@ start)
     [ -f "$db/WebFraContaUsers.mdb" ] || sqlite3 "$db/WebFraContaUsers.mdb" < "$root/sql/WebFraContaUsers.sql"
     [ -f "$db/ContaCynebex.mdb" ] || sqlite3 "$db/ContaCynebex.mdb" < "$root/sql/ContaCynebex.sql"
     stop
-    # The code builds file paths with backslashes (MONO_IOMAP), and getEmpr empties the temp folder.
+    # The code builds file paths with backslashes (MONO_IOMAP); its temp folder is run/tmp.
     MONO_IOMAP=all TMPDIR="$run/tmp" setsid fastcgi-mono-server4 /applications=/:"$site" \
         /socket=tcp:127.0.0.1:9123 > "$run/logs/fastcgi.log" 2>&1 < /dev/null &
     echo $! > "$run/fastcgi.pid"
     nginx -p "$run/" -c "$root/conf/nginx.conf" -e "$run/logs/error.log"
-    # The WSDL loads the service without making a CUsuario, whose IsLocal is the first caller's.
+    # The WSDL answers once the service is loaded.
     for _ in $(seq 120); do
         if curl -sf -o /dev/null "http://127.0.0.1:8080/Service1.asmx?WSDL"; then
             echo "Service at http://127.0.0.1:8080/Service1.asmx"

@@ -207,14 +207,15 @@ Public Class CEmp
             ' The new exception carries the full text of the original, including its type and
             ' stack. Callers always receive a plain Exception.
             Throw New Exception(ex.ToString)
+        Finally
+            If conn IsNot Nothing Then conn.Close()
         End Try
 
         Return res
     End Function
 
     ''' <summary>
-    ''' Raises PropertyChanged only on a real change, which holds for every setter here except
-    ''' Telefono.
+    ''' Raises PropertyChanged only on a real change, which holds for every setter here.
     ''' </summary>
     Public Property modificado() As empMod
         Get
@@ -344,6 +345,7 @@ Public Class CEmp
         Set(ByVal value As String)
             If value <> Me.Telefono1 Then
                 Me.Telefono1 = L(value)
+                OnPropertyChanged("Telefono")
             End If
         End Set
     End Property

@@ -14,7 +14,11 @@ Public Class CUsuario
     Public BaseDeDatosConta As String
     Public BaseDeDatosFra As String
 
-    Public Shared IsLocal As Boolean = System.Web.HttpContext.Current.Request.IsLocal
+    Public Shared ReadOnly Property IsLocal As Boolean
+        Get
+            Return System.Web.HttpContext.Current.Request.IsLocal
+        End Get
+    End Property
 
     Public Shared ReadOnly Property sRutaFraContaUsers() As String
         Get
@@ -67,7 +71,7 @@ Public Class CUsuario
     Public ReadOnly Property sconnFrajunfor(Optional ByVal mappath As String = "") As String
         Get
             If (IsLocal) Then
-                Return "Provider=Microsoft.Jet.OLEDB.4.0;Data Source='H:\new\Solvavio\ContaCynebex\baseDeDatosENUSO\ContaCynebex.mdb'"
+                Return "Provider=Microsoft.Jet.OLEDB.4.0;Data Source='H:\new\Solvavio\ContaCynebex\baseDeDatosENUSO\FraCynebex.mdb'"
             Else
                 Return "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sRutaFraCynebex(mappath)
             End If
@@ -136,6 +140,8 @@ Public Class CUsuario
             CnxWebFraContaUsers.Close()
         Catch ex As Exception
             Throw New Exception(ex.ToString)
+        Finally
+            If CnxWebFraContaUsers IsNot Nothing Then CnxWebFraContaUsers.Close()
         End Try
         Return nRowsAffected
     End Function
@@ -192,6 +198,8 @@ Public Class CUsuario
             bResult = True
         Catch ex As Exception
             Throw New Exception(ex.ToString)
+        Finally
+            If CnxWebFraContaUsers IsNot Nothing Then CnxWebFraContaUsers.Close()
         End Try
         Return bResult
     End Function

@@ -38,7 +38,7 @@ Public Class Service1
     Dim emp As CEmp() = {}
     Try
             Try
-                Dim listeners() As String = Directory.GetFiles(Path.GetTempPath)
+                Dim listeners() As String = Directory.GetFiles(Path.Combine(Path.GetTempPath, "ContaCynebexWebService"))
                 For Each deleteFile As String In listeners
                     Try : File.Delete(deleteFile) : Catch ex As Exception : End Try
                 Next
@@ -148,13 +148,14 @@ Public Function GetRutaContaCynebex(usuario As CUsuario) As String
     Dim ret() As Byte = {}
 
     Dim chunkSize As Integer = (16 * 1024)
+    Dim sourceStream As FileStream = Nothing
 
     Try
       If Not CUsuario.getPermisosContaCynebex(usuario) Then Throw New Exception("Usuario o contrasenya no válido.")
 
             Dim stmp() As String = Split(usuario.sconncontajunfor, "=")
             Dim ContaCynebexPath As String = stmp(stmp.Length - 1)
-      Dim sourceStream As New FileStream(ContaCynebexPath, FileMode.Open, FileAccess.Read)
+      sourceStream = New FileStream(ContaCynebexPath, FileMode.Open, FileAccess.Read)
       cDwn.len=sourceStream.Length 
 
       Dim br As BinaryReader
@@ -179,6 +180,8 @@ Public Function GetRutaContaCynebex(usuario As CUsuario) As String
 
         Catch ex As Exception
             Throw New Exception(ex.ToString)
+        Finally
+            If sourceStream IsNot Nothing Then sourceStream.Close()
         End Try
 
     Return cDwn
@@ -201,8 +204,8 @@ Public Function GetRutaContaCynebex(usuario As CUsuario) As String
       Dim disHeader As String = "Attachment; Filename=""" + filename + """"
       Current.Response.AppendHeader("Content-Disposition", disHeader)
       Dim fi As New FileInfo(ContaCynebexPath)
-      ' Writes the file as the HTTP Response
-      Current.Response.WriteFile(fi.FullName)
+      ' The file is the result, which the SOAP response carries base64-encoded
+      ret = File.ReadAllBytes(fi.FullName)
 
         Catch ex As Exception
             Throw ex

@@ -46,7 +46,7 @@ Partial Class download
         Dim path() As String = Split(u.sRutaContaCynebex, "\")
         Dim filename As String = path(path.Length - 1)
         ' Add the file header and specify the file name.
-        HttpContext.Current.Response.AddHeader("Content-Disposition", "inline; filename=" & filename)
+        HttpContext.Current.Response.AddHeader("Content-Disposition", "inline; filename=""" & filename & """")
 
         ' Add the file size into the response header information.
         HttpContext.Current.Response.AddHeader("Content-Length", fil.Length)

@@ -67,4 +67,26 @@ Public Module Datos
     Public Function Texto(linea As XElement) As String
         Return $"{linea.<asiento>.Value} {linea.<subcuenta>.Value} {linea.<Debe>.Value} {linea.<Haber>.Value}"
     End Function
+
+    ''' <summary>
+    ''' A file of the service's database folder, on this machine's disk.
+    ''' </summary>
+    Public Function Ruta(nombre As String) As String
+        Return IO.Path.Combine(IO.Path.GetDirectoryName(Result("GetRutaContaCynebex", Usuario()).Replace("\", "/")), nombre)
+    End Function
+
+    ''' <summary>
+    ''' How many handles the processes of this machine hold open on the file. The service closes
+    ''' the connections that it opens, so between calls there are none.
+    ''' </summary>
+    Public Function Abiertos(fichero As String) As Integer
+        Dim n = 0
+        For Each proceso In IO.Directory.GetDirectories("/proc")
+            Try
+                n += IO.Directory.GetFiles(proceso & "/fd").Count(Function(fd) New IO.FileInfo(fd).LinkTarget = fichero)
+            Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException
+            End Try
+        Next
+        Return n
+    End Function
 End Module

@@ -44,13 +44,8 @@ Public Class DescargaTests
     End Sub
 
     <Fact>
-    Public Sub DownloadContaCynebex2_WritesTheLedgerIntoTheResponse()
-        Using response = Post("DownloadContaCynebex2", Usuario())
-            Dim body = response.Content.ReadAsByteArrayAsync().Result
-            Dim esperado = Fichero()
-            Assert.Equal(esperado, body.Take(esperado.Length))
-            Assert.Contains("<DownloadContaCynebex2Result />", Text.Encoding.UTF8.GetString(body, esperado.Length, body.Length - esperado.Length))
-        End Using
+    Public Sub DownloadContaCynebex2_ReturnsTheLedgerFile()
+        Assert.Equal(Fichero(), Convert.FromBase64String(Result("DownloadContaCynebex2", Usuario())))
     End Sub
 
     <Fact>

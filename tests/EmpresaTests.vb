@@ -4,7 +4,11 @@ Public Class EmpresaTests
 
     <Fact>
     Public Sub GetEmpr_ReturnsTheCompaniesOfTheLedger()
+        ' A file of another program in the service's temp folder, run/tmp beside the databases.
+        Dim ajeno = IO.Path.GetFullPath(Ruta("../../run/tmp/ajeno.txt"))
+        IO.File.WriteAllText(ajeno, "")
         Dim emp = Empresas(1)
+        Assert.True(IO.File.Exists(ajeno))
         Assert.Equal("Empresa de ejemplo", emp.<Nombre>.Value)
         Assert.Equal("2026", emp.<AnyEjercicio>.Value)
         Assert.Equal("false", emp.<EjerCerrado>.Value)

@@ -24,7 +24,9 @@ Public Class UsuarioTests
             Assert.Contains("Usuario o contrasenya no válido.", Fault("getUltimoAsiento", u, Arg("emp", 1)))
             Assert.Equal("", Result("getConnContaCynebex", u))
         Next
+        Dim usuarios = Ruta("WebFraContaUsers.mdb")
         Assert.Contains("no obtuvieron ninguna fila", Fault("getDatosUsuario", Usuario(psw:="mala"), Arg("sDummy", "")))
+        Assert.Equal(0, Abiertos(usuarios))
     End Sub
 
     <Fact>
@@ -38,5 +40,7 @@ Public Class UsuarioTests
     Public Sub GetConnContaCynebex_OpensTheLedgerFile()
         Assert.Equal("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & Result("GetRutaContaCynebex", Usuario()),
                      Result("getConnContaCynebex", Usuario()))
+        ' Each caller gets its own ledger, though the service's first caller was on its own machine (tests/run.sh).
+        Assert.EndsWith("\Solvavio\Vacia.mdb", Result("getConnContaCynebex", Usuario(user:="vacio", psw:="vacio")))
     End Sub
 End Class

@@ -29,6 +29,11 @@ sqlite3 "$db/WebFraContaUsers.mdb" < "$root/tests/usuarios.sql"
 sqlite3 "$db/ContaCynebex.mdb" < "$root/sql/ContaCynebex.sql"
 sqlite3 "$db/Vacia.mdb" < "$root/sql/ContaCynebex.sql"
 bash "$root/scripts/service.sh" start "$work"
+# The first call comes from this machine, as the README's example does; the tests then call from
+# another host, and the service must still treat them as such.
+curl -sf -o /dev/null http://127.0.0.1:8080/Service1.asmx -H 'Content-Type: text/xml; charset=utf-8' \
+    -H 'SOAPAction: "http://www.tempuri.org/Service1.asmx/getEmpr"' \
+    --data '<?xml version="1.0" encoding="utf-8"?><soap:Envelope xmlns:soap="http://schemas.xmlsoap.org/soap/envelope/"><soap:Body><getEmpr xmlns="http://www.tempuri.org/Service1.asmx"><usuario><usuario>demo</usuario><contrasenya>demo</contrasenya></usuario></getEmpr></soap:Body></soap:Envelope>'
 
 ip netns del "$ns" 2>/dev/null || true  # left by a run that was cut short
 ip netns add "$ns"
