@@ -254,6 +254,8 @@ Public Class CDiario
             ' Rethrows as a plain Exception whose message is the full text of the original, stack
             ' trace included. The original type is not kept, so callers cannot catch by type.
             Throw New Exception(ex.ToString)
+        Finally
+            If conn Is Nothing AndAlso conn1 IsNot Nothing Then conn1.Close()
         End Try
 
         Return updatedRows
@@ -296,6 +298,8 @@ Public Class CDiario
 
         Catch ex As Exception
             Throw New Exception(ex.ToString)
+        Finally
+            If conn IsNot Nothing Then conn.Close()
         End Try
 
         Return deletedRows
@@ -792,7 +796,7 @@ Public Class CDiario
             Catch ex As Exception
                 Dim s1 As String = ex.ToString
                 Dim s2 As String = s1
-                MsgBox(s1)
+                Throw New Exception(s1)
             Finally
                 dataAdapterEmpresas.Dispose()
             End Try
@@ -1324,22 +1328,23 @@ Public Class CDiario
 
                 ' Lines with T in field 30 are never inserted, only checked. The debit and credit
                 ' fields of the chosen currency must read exactly "0.00", and field 2 must be one
-                ' of the two listed subaccounts. A currency that is neither peseta, "€" nor a name
-                ' containing euro aborts the import.
+                ' of the two listed subaccounts, or the import is rolled back. A currency that is
+                ' neither peseta, "€" nor a name containing euro in any case aborts the import.
                 If InStr(vFields(30), "T") Then
+                    Dim bTOk As Boolean = True
                     If InStr(LCase(moneda), "peseta") Then
                         If vFields(4) <> "0.00" Then
-                            System.Diagnostics.Debugger.Break()
+                            bTOk = False
                         End If
                         If vFields(6) <> "0.00" Then
-                            System.Diagnostics.Debugger.Break()
+                            bTOk = False
                         End If
-                    ElseIf moneda = "€" OrElse InStr(moneda, "euro") Then
+                    ElseIf moneda = "€" OrElse InStr(LCase(moneda), "euro") Then
                         If vFields(27) <> "0.00" Then
-                            System.Diagnostics.Debugger.Break()
+                            bTOk = False
                         End If
                         If vFields(28) <> "0.00" Then
-                            System.Diagnostics.Debugger.Break()
+                            bTOk = False
                         End If
                     Else
                         sErr = "(0) eror en línea num=" & (j + 1).ToString
@@ -1347,7 +1352,12 @@ Public Class CDiario
                         Return updatedRows
                     End If
                     If Not (vFields(2) = "6690000" OrElse vFields(2) = "7690000") Then
-                        System.Diagnostics.Debugger.Break()
+                        bTOk = False
+                    End If
+                    If Not bTOk Then
+                        sErr = "(E) eror en línea num=" & (j + 1).ToString
+                        trans.Rollback()
+                        Return updatedRows
                     End If
                 Else
                     If bOk Then
@@ -1384,7 +1394,7 @@ Public Class CDiario
             trans.Commit()
         Catch ex As Exception
             sErr = "(D) error " & ex.ToString
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             updatedRows = 0
             Throw ex
         Finally
@@ -1424,7 +1434,7 @@ Public Class CDiario
             ret = True
         Catch ex As Exception
             sErr = ex.ToString
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
         Finally
             conn.Close()
         End Try
@@ -1533,7 +1543,7 @@ Public Class CDiario
             Catch ex As Exception
                 Dim msg2 As String = ex.ToString
                 Dim msg As String = msg2
-                trans.Rollback()
+                sErr &= msg
                 GoTo salir3
             Finally
                 dataAdapter.Dispose()
@@ -1636,7 +1646,8 @@ salir3:
         Catch ex As Exception
             Dim msg2 As String = ex.ToString
             Dim msg As String = msg2
-            MsgBox(msg)
+            sErr &= msg
+            conn.Close()
             GoTo salir2
         Finally
             dataAdapter2.Dispose()
@@ -1735,8 +1746,8 @@ salir2:
             Finally
                 dataAdapter.Dispose()
             End Try
-            ' The company needs at least one line. With none, this throws and ends in the empty
-            ' outer catch, returning False with sErr empty.
+            ' The company needs at least one line. With none, this throws and ends in the outer
+            ' catch, which returns False with the error in sErr.
             Dim asientoRegularizacion As Integer = CInt(dataset.Tables(0).Rows(0).Item("Asiento") + 1)
             ' Clear so the next Fill creates a fresh Tables(0). Filling the same table name again
             ' would add its rows to the previous ones.
@@ -1760,7 +1771,8 @@ salir2:
             Finally
                 dataAdapter.Dispose()
             End Try
-            Dim asientoApertura As Integer = CInt(dataset.Tables(0).Rows(0).Item("Asiento") + 1)
+            ' A year that has no lines yet opens at entry 1.
+            Dim asientoApertura As Integer = If(dataset.Tables(0).Rows.Count = 0, 1, CInt(dataset.Tables(0).Rows(0).Item("Asiento") + 1))
             dataset.Tables.Clear()
 
             'Obtenemos el total debe-haber en cuentas de resultados (ejercicio comercial 6 y 7)
@@ -2176,6 +2188,7 @@ salir2:
 ' nothing either.
 salir:
         Catch ex As Exception
+            sErr &= ex.ToString
         Finally
             If conn IsNot Nothing Then
                 conn.Close()
@@ -2220,8 +2233,9 @@ salir:
             Dim cmdDelcetDiario As New OleDbCommand(selection, conn, trans)
             totalAfectados = cmdDelcetDiario.ExecuteNonQuery()
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             sErr = "Se produjo un error cancelando el cierre: " & vbNewLine & selection & vbNewLine & ex.ToString()
+            If conn IsNot Nothing Then conn.Close()
             GoTo salir
         End Try
 
@@ -2237,6 +2251,7 @@ salir:
         Catch ex As Exception
             trans.Rollback()
             sErr = "Se produjo un error cancelando el cierre: " & vbNewLine & selection & vbNewLine & ex.ToString()
+            conn.Close()
             GoTo salir
         End Try
 

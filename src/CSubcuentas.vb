@@ -243,6 +243,8 @@ NextPart:
             ' Rethrown with ex.ToString so the message keeps the inner stack trace. This pattern
             ' repeats through the class.
             Throw New Exception(ex.ToString)
+        Finally
+            If Not trIsNothing AndAlso objConn IsNot Nothing Then objConn.Close()
         End Try
 
 ' The label sits outside the Try, so the GoTo FinFn jumps leave the Try block directly.
@@ -636,10 +638,10 @@ FinFn:
             Try
                 objDa1.Fill(objDS1, "Subcuentas")
 
-            Catch ex As Exception  '---Not really an error, just return the empresa full'
+            Catch ex As Exception
                 Dim err = ex.ToString
                 Dim err1 = err
-                MsgBox(err)
+                Throw New Exception(err)
             Finally
                 objDa1.Dispose()
             End Try
@@ -653,15 +655,14 @@ FinFn:
             For i = 0 To 0
 
                 Dim sC = New CSubcuentas
-                ' These reads use CStr instead of doConvert, so a DBNull in any of these columns
-                ' makes the lookup throw.
+                ' doConvert reads a DBNull in any of the text columns as "".
                 sC.subcuenta = CLng(objDS1.Tables(0).Rows(i).Item("subcuenta"))
-                sC.titulo = CStr(objDS1.Tables(0).Rows(i).Item("titulo"))
-                sC.domicilio = CStr(objDS1.Tables(0).Rows(i).Item("domicilio"))
-                sC.poblacion = CStr(objDS1.Tables(0).Rows(i).Item("poblacion"))
-                sC.provincia = CStr(objDS1.Tables(0).Rows(i).Item("provincia"))
-                sC.codPostal = CStr(objDS1.Tables(0).Rows(i).Item("codpostal"))
-                sC.nif = CStr(objDS1.Tables(0).Rows(i).Item("nif"))
+                sC.titulo = doConvert(objDS1.Tables(0).Rows(i).Item("titulo"))
+                sC.domicilio = doConvert(objDS1.Tables(0).Rows(i).Item("domicilio"))
+                sC.poblacion = doConvert(objDS1.Tables(0).Rows(i).Item("poblacion"))
+                sC.provincia = doConvert(objDS1.Tables(0).Rows(i).Item("provincia"))
+                sC.codPostal = doConvert(objDS1.Tables(0).Rows(i).Item("codpostal"))
+                sC.nif = doConvert(objDS1.Tables(0).Rows(i).Item("nif"))
                 resp = sC.titulo
             Next
 
@@ -844,11 +845,11 @@ FinFn:
 
             Dim objDs1 As New System.Data.DataSet
 
-            ' A failed Fill is ignored and the code goes on with whatever the DataSet holds.
+            ' A failed Fill goes on to the outer catch, which reports its cause.
             Try
                 ObjDa1.Fill(objDs1)
-            Catch ex As Exception  '---Not really an error, just return the empresa full'
-                GoTo next1
+            Catch ex As Exception
+                Throw
             End Try
 
 next1:
@@ -921,8 +922,8 @@ next1:
 
             Try
                 objDa1.Fill(objDs1)
-            Catch ex As Exception  '---Not really an error, just return the empresa full'
-                GoTo next1
+            Catch ex As Exception
+                Throw
             End Try
 
 next1:
@@ -1012,7 +1013,7 @@ next1:
         Set(ByVal value As String)
             If (value = nif1) Then Exit Property
             nif1 = value
-            OnPropertyChanged("cif")
+            OnPropertyChanged("nif")
         End Set
     End Property
 
@@ -1360,7 +1361,7 @@ FinFn:
 fin:
 
         Catch ex As Exception
-            tr.Rollback()
+            If tr IsNot Nothing Then tr.Rollback()
             Throw New Exception(ex.ToString)
         Finally
             If Not objConn Is Nothing Then

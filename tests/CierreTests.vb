@@ -59,5 +59,11 @@ Public Class CierreTests
         Assert.Equal(antes, Lineas(145).Select(AddressOf Texto))
         Assert.Equal({"4 5720000 10 0"}, Lineas(146).Select(AddressOf Texto))
         Assert.Equal("false", Empresas(145).<EjerCerrado>.Value)
+
+        ' Into a year that has no lines yet, the opening is its entry 1.
+        response = [Call]("asientosRegularizacionYCierre", Usuario(), Arg("numEmp", 145), Arg("numEmpApertura", 147),
+                          Arg("fchCierre", "2026-12-31T00:00:00"), Arg("fchApertura", "2027-01-01T00:00:00"), Arg("sErr", ""))
+        Assert.Equal("true", response.<asientosRegularizacionYCierreResult>.Value)
+        Assert.Equal({"1 1290000 0 500", "1 5720000 500 0"}, Lineas(147).Select(AddressOf Texto).OrderBy(Function(t) t))
     End Sub
 End Class

@@ -140,5 +140,10 @@ Public Class DiarioTests
         ' A field that is no number at all ends the import with a fault.
         Assert.Contains("FormatException", Fault("ImportarDiarios", Argumentos(135, "Euros", {LineaDiario(), LineaDiario((2, "57X0000"))})))
         Assert.Empty(Lineas(135))
+
+        ' A line marked T is only checked; one with amounts, or not on 6690000 or 7690000, is rejected.
+        response = Importar(135, "€", LineaDiario(), LineaDiario((0, "2"), (30, "T")))
+        Assert.Equal("(E) eror en línea num=2", response.<sErr>.Value)
+        Assert.Empty(Lineas(135))
     End Sub
 End Class

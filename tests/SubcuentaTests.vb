@@ -26,6 +26,11 @@ Public Class SubcuentaTests
         ' An update that finds no row inserts it.
         Assert.Equal("true", Result("UpdateSubcuenta", Usuario(), Subcuenta(4300102, "Cliente C", "modified")))
         Assert.Equal("Cliente C", Subcuentas(4300102, 4300102).Single().<titulo>.Value)
+
+        ' Without changes nothing is written, and the ledger is left closed.
+        Dim ledger = Ruta("ContaCynebex.mdb")
+        Assert.Equal("false", Result("UpdateSubcuenta", Usuario(), Subcuenta(4300102, "Cliente C", "noChanges")))
+        Assert.Equal(0, Abiertos(ledger))
     End Sub
 
     <Fact>
