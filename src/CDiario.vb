@@ -292,7 +292,6 @@ Public Class CDiario
             Next i
             cmdDeleteDiario.Connection = conn
             rowsAffected = cmdDeleteDiario.ExecuteNonQuery()
-            conn.Close()
 
             deletedRows = rowsAffected
 

@@ -136,8 +136,6 @@ Public Class CUsuario
             Next
 
             nRowsAffected = updateCMD.ExecuteNonQuery
-
-            CnxWebFraContaUsers.Close()
         Catch ex As Exception
             Throw New Exception(ex.ToString)
         Finally
@@ -194,7 +192,6 @@ Public Class CUsuario
             Catch ex As Exception
             End Try
 
-            CnxWebFraContaUsers.Close()
             bResult = True
         Catch ex As Exception
             Throw New Exception(ex.ToString)
