@@ -20,8 +20,6 @@ Partial Class download
 
             origen = "Brinkster "
             brinkster(usuario)
-        Catch ex As Threading.ThreadAbortException
-            ' Response.End ends the page by aborting its thread: the abort goes on unwrapped.
         Catch ex As Exception
             Throw New Exception(ex.ToString)
         Finally
@@ -67,7 +65,11 @@ Partial Class download
 
         ' Write the file directly to the HTTP content output stream.
         HttpContext.Current.Response.WriteFile(sFile)
-        HttpContext.Current.Response.End()
+        ' The file is the whole response: send it, drop the page's markup and end the request. Response.End
+        ' would abort the thread, which on Mono now and then fails the next request that the thread serves.
+        HttpContext.Current.Response.Flush()
+        HttpContext.Current.Response.SuppressContent = True
+        HttpContext.Current.ApplicationInstance.CompleteRequest()
 
     End Sub
 End Class
