@@ -36,7 +36,6 @@ Partial Public Class CUsuario
                 Dim ds As New DataSet
                 adp.Fill(ds, "Users")
                 adp.Dispose()
-                CnxWebFraContaUsers.Close()
 
                 If ds.Tables(0).Rows.Count <> 0 Then
                     Dim row As DataRow = ds.Tables(0).Rows(0)
@@ -47,6 +46,8 @@ Partial Public Class CUsuario
                 End If
             Catch ex As Exception
                 Throw New Exception(ex.ToString)
+            Finally
+                If CnxWebFraContaUsers IsNot Nothing Then CnxWebFraContaUsers.Close()
             End Try
             Return bResult
         End Function
