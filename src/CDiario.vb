@@ -129,9 +129,7 @@ Public Class CDiario
                 parsUpdateDiario(13) = New OleDbParameter("@Documento", OleDbType.Numeric)
                 parsUpdateDiario(13).Value = n(Me.Documento)
 
-                ' Position 14 fills the Partida marker of the WHERE clause; its name plays no part
-                ' in binding.
-                parsUpdateDiario(14) = New OleDbParameter("@AsientoOriginal", OleDbType.Numeric)
+                parsUpdateDiario(14) = New OleDbParameter("@Partida", OleDbType.Numeric)
                 parsUpdateDiario(14).Value = Me.partida
 
                 For i As Integer = 0 To parsUpdateDiario.Length - 1
@@ -234,7 +232,7 @@ Public Class CDiario
 
                 Dim parsDeleteDiario(0) As OleDb.OleDbParameter
 
-                parsDeleteDiario(0) = New OleDb.OleDbParameter("@Paritda", OleDb.OleDbType.Numeric)
+                parsDeleteDiario(0) = New OleDb.OleDbParameter("@Partida", OleDb.OleDbType.Numeric)
                 parsDeleteDiario(0).Value = Me.partida
 
                 For i As Integer = 0 To parsDeleteDiario.Length - 1
@@ -1417,8 +1415,8 @@ Public Class CDiario
             conn.Open()
             trans = conn.BeginTransaction(System.Data.IsolationLevel.ReadUncommitted)
 
-            Dim dbUpdateCommand As String = "DELETE FROM Diario WHERE Empresa=?;"
-            Dim cmdDeleteDiario As New OleDbCommand(dbUpdateCommand, conn, trans)
+            Dim dbDeleteCommand As String = "DELETE FROM Diario WHERE Empresa=?;"
+            Dim cmdDeleteDiario As New OleDbCommand(dbDeleteCommand, conn, trans)
             Dim pars(0) As OleDbParameter
 
             pars(0) = New OleDbParameter("@Empresa", OleDbType.Numeric)
@@ -1464,10 +1462,10 @@ Public Class CDiario
                     " AND mid(fecha,1,4)='" & anyo.ToString & _
                     "' ORDER BY Fecha + Asiento + Partida ASC"
 
-            Dim cmdSelcetDiario As New OleDbCommand(selection, conn)
+            Dim cmdSelectDiario As New OleDbCommand(selection, conn)
 
 
-            dataAdapter.SelectCommand = cmdSelcetDiario
+            dataAdapter.SelectCommand = cmdSelectDiario
 
             Try
                 dataAdapter.Fill(dataset, "Diario")
@@ -1510,8 +1508,8 @@ Public Class CDiario
                 If tipoRecEq Is DBNull.Value Then tipoRecEq = 0 : dbUpdateCommand &= " ,tipoRecEq=0"
 
                 dbUpdateCommand &= " WHERE Diario.Partida=" & partida.ToString
-                Dim cmdDeleteDiario As New OleDbCommand(dbUpdateCommand, conn, trans)
-                Dim rowsAffected As Integer = cmdDeleteDiario.ExecuteNonQuery()
+                Dim cmdUpdateDiario As New OleDbCommand(dbUpdateCommand, conn, trans)
+                Dim rowsAffected As Integer = cmdUpdateDiario.ExecuteNonQuery()
                 If rowsAffected <> 1 Then
                     sErr &= "La partida " & partida.ToString & " no se ha podido actualizar en la 1ª vuelta." & vbNewLine
                     trans.Rollback()
@@ -1532,10 +1530,10 @@ Public Class CDiario
             dataAdapter = New OleDbDataAdapter
             selection = "SELECT * FROM [diario]  WHERE empresa=" & numEmp.ToString & " AND mid(fecha,1,4)='" & anyo.ToString & "' ORDER BY Fecha,Asiento,Partida ASC"
 
-            cmdSelcetDiario = New OleDbCommand(selection, conn)
+            cmdSelectDiario = New OleDbCommand(selection, conn)
 
 
-            dataAdapter.SelectCommand = cmdSelcetDiario
+            dataAdapter.SelectCommand = cmdSelectDiario
 
             Try
                 dataAdapter.Fill(dataset, "Diario")
@@ -1568,8 +1566,8 @@ Public Class CDiario
                         " SET Diario.Asiento=" & ultAsiento1.ToString & _
                         " WHERE Diario.Partida=" & partida.ToString
 
-                Dim cmdDeleteDiario As New OleDbCommand(dbUpdateCommand, conn, trans)
-                Dim rowsAffected As Integer = cmdDeleteDiario.ExecuteNonQuery()
+                Dim cmdUpdateDiario As New OleDbCommand(dbUpdateCommand, conn, trans)
+                Dim rowsAffected As Integer = cmdUpdateDiario.ExecuteNonQuery()
                 If rowsAffected <> 1 Then
                     sErr &= "La partida " & partida.ToString & " no s'ha pogut actualitzar a la 2ª volta." & vbNewLine
                     trans.Rollback()
@@ -1635,10 +1633,10 @@ salir3:
                     " ORDER BY Fecha,Asiento,Partida ASC"
         End If
 
-        Dim cmdSelcetDiario As New OleDbCommand(selection, conn)
+        Dim cmdSelectDiario As New OleDbCommand(selection, conn)
 
 
-        dataAdapter2.SelectCommand = cmdSelcetDiario
+        dataAdapter2.SelectCommand = cmdSelectDiario
 
         Try
             dataAdapter2.Fill(dataset, "Diario")
@@ -1670,8 +1668,8 @@ salir3:
                         " SET Diario.Factura=" & nuevoNumFac.ToString & _
                         " WHERE Diario.Partida=" & partida.ToString
 
-                    Dim cmdDeleteDiario As New OleDbCommand(dbUpdateCommand, conn, trans)
-                    Dim rowsAffected As Integer = cmdDeleteDiario.ExecuteNonQuery()
+                    Dim cmdUpdateDiario As New OleDbCommand(dbUpdateCommand, conn, trans)
+                    Dim rowsAffected As Integer = cmdUpdateDiario.ExecuteNonQuery()
                     If rowsAffected <> 1 Then
                         sErr &= "La partida " & partida.ToString & " no se ha podido actualizar. Num.asiento: " & asientoOrigen.ToString & vbNewLine
                         trans.Rollback()
@@ -1733,9 +1731,9 @@ salir2:
             ' the regularization lines inserted before it.
             Dim trans As OleDbTransaction = conn.BeginTransaction(System.Data.IsolationLevel.ReadUncommitted)
 
-            Dim cmdSelcetDiario As New OleDbCommand(selection, conn, trans)
+            Dim cmdSelectDiario As New OleDbCommand(selection, conn, trans)
 
-            dataAdapter.SelectCommand = cmdSelcetDiario
+            dataAdapter.SelectCommand = cmdSelectDiario
 
             Try
                 dataAdapter.Fill(dataset, "Diario")
@@ -1758,9 +1756,9 @@ salir2:
                         " FROM [diario] " & _
                         " WHERE   Empresa=" & numEmpApertura.ToString
             selection &= " ORDER BY Asiento DESC"
-            cmdSelcetDiario = New OleDbCommand(selection, conn, trans)
+            cmdSelectDiario = New OleDbCommand(selection, conn, trans)
 
-            dataAdapter.SelectCommand = cmdSelcetDiario
+            dataAdapter.SelectCommand = cmdSelectDiario
 
             Try
                 dataAdapter.Fill(dataset, "Diario")
@@ -1784,9 +1782,9 @@ salir2:
                         " AND diario.subcuenta=Subcuentas.subcuenta " & _
                         " AND diario.subcuenta>=6000000 AND diario.subcuenta<=7999999"
             selection &= " GROUP BY diario.Subcuenta,Subcuentas.titulo"
-            cmdSelcetDiario = New OleDbCommand(selection, conn, trans)
+            cmdSelectDiario = New OleDbCommand(selection, conn, trans)
 
-            dataAdapter.SelectCommand = cmdSelcetDiario
+            dataAdapter.SelectCommand = cmdSelectDiario
             Dim totalResultado As Double = 0
             Try
                 dataAdapter.Fill(dataset, "Diario")
@@ -1934,9 +1932,9 @@ salir2:
                         " AND diario.subcuenta=Subcuentas.subcuenta " & _
                         " AND diario.subcuenta>=1000000 AND diario.subcuenta<=6999999"
             selection &= " GROUP BY diario.Subcuenta,Subcuentas.titulo"
-            cmdSelcetDiario = New OleDbCommand(selection, conn, trans)
+            cmdSelectDiario = New OleDbCommand(selection, conn, trans)
 
-            dataAdapter.SelectCommand = cmdSelcetDiario
+            dataAdapter.SelectCommand = cmdSelectDiario
 
             totalResultado = 0
             ' Cleared for the same reason as before: Fill would otherwise add these rows to the
@@ -2212,8 +2210,7 @@ salir:
         Dim ret As Boolean = False
         Dim trans As OleDbTransaction = Nothing
         Dim selection As String = ""
-        Dim i, totalAfectados As Integer
-        Dim dataAdapter As OleDbDataAdapter
+        Dim totalAfectados As Integer
 
         totalAfectados = 0
         Try
@@ -2227,10 +2224,7 @@ salir:
             trans = conn.BeginTransaction(System.Data.IsolationLevel.ReadUncommitted)
 
             Dim cmdDeleteDiario As New OleDbCommand(selection, conn, trans)
-            dataAdapter = New OleDbDataAdapter
-
-            Dim cmdDelcetDiario As New OleDbCommand(selection, conn, trans)
-            totalAfectados = cmdDelcetDiario.ExecuteNonQuery()
+            totalAfectados = cmdDeleteDiario.ExecuteNonQuery()
         Catch ex As Exception
             If trans IsNot Nothing Then trans.Rollback()
             sErr = "Se produjo un error cancelando el cierre: " & vbNewLine & selection & vbNewLine & ex.ToString()
@@ -2243,10 +2237,7 @@ salir:
                 " WHERE Empresa=" & numEmpApertura.ToString() & _
                 " AND LCASE(Concepto)='asiento de apertura'"
             Dim cmdDeleteDiario2 As New OleDbCommand(selection, conn, trans)
-            dataAdapter = New OleDbDataAdapter
-
-            Dim cmdDelcetDiario2 As New OleDbCommand(selection, conn, trans)
-            totalAfectados += cmdDelcetDiario2.ExecuteNonQuery()
+            totalAfectados += cmdDeleteDiario2.ExecuteNonQuery()
         Catch ex As Exception
             trans.Rollback()
             sErr = "Se produjo un error cancelando el cierre: " & vbNewLine & selection & vbNewLine & ex.ToString()
