@@ -403,48 +403,47 @@ Public Class CDiario
         Dim conn As OleDbConnection = Nothing
         Dim listDiarios As New ComponentModel.BindingList(Of CDiario)
         Try
-            Dim dataAdapter As New OleDbDataAdapter
             conn = New OleDbConnection(u.sconncontajunfor(""))
             conn.Open()
 
-            Dim dataAdapterEmpresas As New OleDbDataAdapter
+            Dim dataAdapter As New OleDbDataAdapter
             Dim dbSelectCommand1 As String
             dbSelectCommand1 = "SELECT * FROM Diario WHERE  "
             dbSelectCommand1 &= " empresa>=? AND empresa<=? AND fecha>=? AND fecha<=? AND asiento>=? AND asiento<=?;"
-            Dim cmdEmpresas As New OleDbCommand(dbSelectCommand1, conn)
-            Dim parsEmpresas(5) As OleDbParameter
+            Dim cmdDiario As New OleDbCommand(dbSelectCommand1, conn)
+            Dim parsDiario(5) As OleDbParameter
 
-            parsEmpresas(0) = New OleDbParameter("@empresa", OleDbType.Numeric)
-            parsEmpresas(0).Value = desdeEmp
+            parsDiario(0) = New OleDbParameter("@empresa", OleDbType.Numeric)
+            parsDiario(0).Value = desdeEmp
 
-            parsEmpresas(1) = New OleDbParameter("@empresa", OleDbType.Numeric)
-            parsEmpresas(1).Value = hastaEmp
+            parsDiario(1) = New OleDbParameter("@empresa", OleDbType.Numeric)
+            parsDiario(1).Value = hastaEmp
 
-            parsEmpresas(2) = New OleDbParameter("@fecha", OleDbType.LongVarWChar)
-            parsEmpresas(2).Value = desdeFecha
+            parsDiario(2) = New OleDbParameter("@fecha", OleDbType.LongVarWChar)
+            parsDiario(2).Value = desdeFecha
 
-            parsEmpresas(3) = New OleDbParameter("@fecha", OleDbType.LongVarWChar)
-            parsEmpresas(3).Value = hastaFecha
+            parsDiario(3) = New OleDbParameter("@fecha", OleDbType.LongVarWChar)
+            parsDiario(3).Value = hastaFecha
 
-            parsEmpresas(4) = New OleDbParameter("@asiento", OleDbType.Numeric)
-            parsEmpresas(4).Value = desdeAsiento
+            parsDiario(4) = New OleDbParameter("@asiento", OleDbType.Numeric)
+            parsDiario(4).Value = desdeAsiento
 
-            parsEmpresas(5) = New OleDbParameter("@asiento", OleDbType.Numeric)
-            parsEmpresas(5).Value = hastaAsiento
+            parsDiario(5) = New OleDbParameter("@asiento", OleDbType.Numeric)
+            parsDiario(5).Value = hastaAsiento
 
-            For i As Integer = 0 To parsEmpresas.Length - 1
-                cmdEmpresas.Parameters.Add(parsEmpresas(i))
+            For i As Integer = 0 To parsDiario.Length - 1
+                cmdDiario.Parameters.Add(parsDiario(i))
             Next i
 
-            dataAdapterEmpresas.SelectCommand = cmdEmpresas
+            dataAdapter.SelectCommand = cmdDiario
             Dim dataset As New DataSet()
 
             Try
-                dataAdapterEmpresas.Fill(dataset, "Diario")
+                dataAdapter.Fill(dataset, "Diario")
             Catch ex As Exception
                 Throw New Exception(ex.ToString)
             Finally
-                dataAdapterEmpresas.Dispose()
+                dataAdapter.Dispose()
             End Try
 
             If dataset.Tables.Count = 0 Then
@@ -546,12 +545,10 @@ Public Class CDiario
         ' On any error the exception text is prefixed with the SQL built so far.
         e1 = ""
         Try
-            Dim dataAdapter As New OleDbDataAdapter
             conn = New OleDbConnection(u.sconncontajunfor(""))
             conn.Open()
 
-            Dim dataAdapterEmpresas As New OleDbDataAdapter
-            Dim dbSelectCommand1 As String = ""
+            Dim dataAdapter As New OleDbDataAdapter
 
             e1 = "SELECT * FROM [diario],Subcuentas " & _
                   " WHERE Fecha>=? AND Fecha<=? " & _
@@ -580,40 +577,40 @@ Public Class CDiario
                 e1 &= " DESC"
             End If
 
-            Dim cmdEmpresas As New OleDbCommand(e1, conn)
-            Dim parsEmpresas(9) As OleDbParameter
+            Dim cmdDiario As New OleDbCommand(e1, conn)
+            Dim parsDiario(9) As OleDbParameter
 
-            parsEmpresas(0) = New OleDbParameter("@fecha", OleDbType.LongVarWChar)
-            parsEmpresas(0).Value = String.Format("{0:yyyyMMdd}", desdeFecha)
+            parsDiario(0) = New OleDbParameter("@fecha", OleDbType.LongVarWChar)
+            parsDiario(0).Value = String.Format("{0:yyyyMMdd}", desdeFecha)
 
-            parsEmpresas(1) = New OleDbParameter("@fecha", OleDbType.LongVarWChar)
-            parsEmpresas(1).Value = String.Format("{0:yyyyMMdd}", hastaFecha)
+            parsDiario(1) = New OleDbParameter("@fecha", OleDbType.LongVarWChar)
+            parsDiario(1).Value = String.Format("{0:yyyyMMdd}", hastaFecha)
 
-            parsEmpresas(2) = New OleDbParameter("@diario.subcuenta", OleDbType.Numeric)
-            parsEmpresas(2).Value = CLng(desdeSubCta)
+            parsDiario(2) = New OleDbParameter("@diario.subcuenta", OleDbType.Numeric)
+            parsDiario(2).Value = CLng(desdeSubCta)
 
-            parsEmpresas(3) = New OleDbParameter("@diario.subcuenta", OleDbType.Numeric)
-            parsEmpresas(3).Value = CLng(hastaSubCta)
+            parsDiario(3) = New OleDbParameter("@diario.subcuenta", OleDbType.Numeric)
+            parsDiario(3).Value = CLng(hastaSubCta)
 
-            parsEmpresas(4) = New OleDbParameter("@debe", OleDbType.Double)
-            parsEmpresas(4).Value = desdeDEBE
+            parsDiario(4) = New OleDbParameter("@debe", OleDbType.Double)
+            parsDiario(4).Value = desdeDEBE
 
-            parsEmpresas(5) = New OleDbParameter("@debe", OleDbType.Double)
-            parsEmpresas(5).Value = HastaDEBE
-
-
-            parsEmpresas(6) = New OleDbParameter("@haber", OleDbType.Double)
-            parsEmpresas(6).Value = DesdeHABER
-
-            parsEmpresas(7) = New OleDbParameter("@haber", OleDbType.Double)
-            parsEmpresas(7).Value = HastaHABER
+            parsDiario(5) = New OleDbParameter("@debe", OleDbType.Double)
+            parsDiario(5).Value = HastaDEBE
 
 
-            parsEmpresas(8) = New OleDbParameter("@factura", OleDbType.Numeric)
-            parsEmpresas(8).Value = CLng(desdeFra)
+            parsDiario(6) = New OleDbParameter("@haber", OleDbType.Double)
+            parsDiario(6).Value = DesdeHABER
 
-            parsEmpresas(9) = New OleDbParameter("@factura", OleDbType.Numeric)
-            parsEmpresas(9).Value = CLng(hastaFra)
+            parsDiario(7) = New OleDbParameter("@haber", OleDbType.Double)
+            parsDiario(7).Value = HastaHABER
+
+
+            parsDiario(8) = New OleDbParameter("@factura", OleDbType.Numeric)
+            parsDiario(8).Value = CLng(desdeFra)
+
+            parsDiario(9) = New OleDbParameter("@factura", OleDbType.Numeric)
+            parsDiario(9).Value = CLng(hastaFra)
 
             Dim parsDcto(1) As OleDbParameter
             parsDcto(0) = New OleDbParameter("@documento", OleDbType.Numeric)
@@ -636,42 +633,42 @@ Public Class CDiario
             ' Parameters must be added in the same order as the ? markers were appended above. The
             ' ten base values come first, then documento, concepto and titulo, each only under the
             ' same condition that added its ?.
-            For i As Integer = 0 To parsEmpresas.Length - 1
-                cmdEmpresas.Parameters.Add(parsEmpresas(i))
+            For i As Integer = 0 To parsDiario.Length - 1
+                cmdDiario.Parameters.Add(parsDiario(i))
                 ' Each pass replaces only the first remaining ?, so e1 is filled in marker order
                 ' and gives readable SQL for error messages; the command itself is unaffected.
-                e1 = Replace(e1, "?", parsEmpresas(i).Value, , 1)
+                e1 = Replace(e1, "?", parsDiario(i).Value, , 1)
             Next i
 
             If desdeDcto > 0 Then
                 For i As Integer = 0 To parsDcto.Length - 1
-                    cmdEmpresas.Parameters.Add(parsDcto(i))
+                    cmdDiario.Parameters.Add(parsDcto(i))
                     e1 = Replace(e1, "?", parsDcto(i).Value, , 1)
                 Next i
             End If
 
             If Len(sConcepto) Then
                 For i As Integer = 0 To parsConcepto.Length - 1
-                    cmdEmpresas.Parameters.Add(parsConcepto(i))
+                    cmdDiario.Parameters.Add(parsConcepto(i))
                     e1 = Replace(e1, "?", parsConcepto(i).Value, , 1)
                 Next i
             End If
 
             If Len(sTitulo) Then
                 For i As Integer = 0 To parsTitulo.Length - 1
-                    cmdEmpresas.Parameters.Add(parsTitulo(i))
+                    cmdDiario.Parameters.Add(parsTitulo(i))
                     e1 = Replace(e1, "?", parsTitulo(i).Value, , 1)
                 Next i
             End If
-            dataAdapterEmpresas.SelectCommand = cmdEmpresas
+            dataAdapter.SelectCommand = cmdDiario
             Dim dataset As New DataSet()
 
             Try
-                dataAdapterEmpresas.Fill(dataset, "Diario")
+                dataAdapter.Fill(dataset, "Diario")
             Catch ex As Exception
                 Throw New Exception(String.Concat(e1, " ", ex.ToString))
             Finally
-                dataAdapterEmpresas.Dispose()
+                dataAdapter.Dispose()
             End Try
 
             If dataset.Tables.Count = 0 Then
@@ -767,35 +764,34 @@ Public Class CDiario
         Dim conn As OleDbConnection = Nothing
         Dim ultAsiento As Integer = 0
         Try
-            Dim dataAdapter As New OleDbDataAdapter
             conn = New OleDbConnection(u.sconncontajunfor(""))
             conn.Open()
 
-            Dim dataAdapterEmpresas As New OleDbDataAdapter
+            Dim dataAdapter As New OleDbDataAdapter
             Dim dbSelectCommand1 As String
             dbSelectCommand1 = "SELECT MAX(asiento) FROM Diario WHERE  "
             dbSelectCommand1 &= " empresa=?  ;"
-            Dim cmdEmpresas As New OleDbCommand(dbSelectCommand1, conn)
-            Dim parsEmpresas(0) As OleDbParameter
+            Dim cmdDiario As New OleDbCommand(dbSelectCommand1, conn)
+            Dim parsDiario(0) As OleDbParameter
 
-            parsEmpresas(0) = New OleDbParameter("@empresa", OleDbType.Numeric)
-            parsEmpresas(0).Value = emp
+            parsDiario(0) = New OleDbParameter("@empresa", OleDbType.Numeric)
+            parsDiario(0).Value = emp
 
-            For i As Integer = 0 To parsEmpresas.Length - 1
-                cmdEmpresas.Parameters.Add(parsEmpresas(i))
+            For i As Integer = 0 To parsDiario.Length - 1
+                cmdDiario.Parameters.Add(parsDiario(i))
             Next i
 
-            dataAdapterEmpresas.SelectCommand = cmdEmpresas
+            dataAdapter.SelectCommand = cmdDiario
             Dim dataset As New DataSet()
 
             Try
-                dataAdapterEmpresas.Fill(dataset, "Diario")
+                dataAdapter.Fill(dataset, "Diario")
             Catch ex As Exception
                 Dim s1 As String = ex.ToString
                 Dim s2 As String = s1
                 Throw New Exception(s1)
             Finally
-                dataAdapterEmpresas.Dispose()
+                dataAdapter.Dispose()
             End Try
 
             If dataset.Tables.Count = 0 Then
@@ -840,32 +836,31 @@ Public Class CDiario
                 dbSelectCommand1 = Replace(dbSelectCommand1, "@2", "4779999")
             End If
 
-            Dim dataAdapter As New OleDbDataAdapter
             conn = New OleDbConnection(u.sconncontajunfor(""))
             conn.Open()
 
             'Obtenemos la última factura de este tipo (Emitidas 4770000 4779999 <> Recibidas 4720000 4729999)
-            Dim dataAdapterEmpresas As New OleDbDataAdapter
+            Dim dataAdapter As New OleDbDataAdapter
 
-            Dim cmdEmpresas As New OleDbCommand(dbSelectCommand1, conn)
-            Dim parsEmpresas(0) As OleDbParameter
+            Dim cmdDiario As New OleDbCommand(dbSelectCommand1, conn)
+            Dim parsDiario(0) As OleDbParameter
 
-            parsEmpresas(0) = New OleDbParameter("@empresa", OleDbType.Numeric)
-            parsEmpresas(0).Value = emp
+            parsDiario(0) = New OleDbParameter("@empresa", OleDbType.Numeric)
+            parsDiario(0).Value = emp
 
-            For i As Integer = 0 To parsEmpresas.Length - 1
-                cmdEmpresas.Parameters.Add(parsEmpresas(i))
+            For i As Integer = 0 To parsDiario.Length - 1
+                cmdDiario.Parameters.Add(parsDiario(i))
             Next i
 
-            dataAdapterEmpresas.SelectCommand = cmdEmpresas
+            dataAdapter.SelectCommand = cmdDiario
             Dim dataset As New DataSet()
 
             Try
-                dataAdapterEmpresas.Fill(dataset, "Diario")
+                dataAdapter.Fill(dataset, "Diario")
             Catch ex As Exception
                 Throw New Exception(ex.ToString)
             Finally
-                dataAdapterEmpresas.Dispose()
+                dataAdapter.Dispose()
             End Try
 
             If dataset.Tables.Count = 0 Then
