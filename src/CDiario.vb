@@ -275,7 +275,6 @@ Public Class CDiario
 
             Dim sqlDeleteDiario As String = "DELETE FROM Diario WHERE Asiento=? AND Empresa=?;"
             Dim cmdDeleteDiario As New OleDb.OleDbCommand(sqlDeleteDiario)
-            Dim rowsAffected As Integer
 
             Dim parsDeleteDiario(1) As OleDb.OleDbParameter
 
@@ -289,9 +288,7 @@ Public Class CDiario
                 cmdDeleteDiario.Parameters.Add(parsDeleteDiario(i))
             Next i
             cmdDeleteDiario.Connection = conn
-            rowsAffected = cmdDeleteDiario.ExecuteNonQuery()
-
-            deletedRows = rowsAffected
+            deletedRows = cmdDeleteDiario.ExecuteNonQuery()
 
         Catch ex As Exception
             Throw New Exception(ex.ToString)
@@ -787,9 +784,7 @@ Public Class CDiario
             Try
                 dataAdapter.Fill(dataset, "Diario")
             Catch ex As Exception
-                Dim s1 As String = ex.ToString
-                Dim s2 As String = s1
-                Throw New Exception(s1)
+                Throw New Exception(ex.ToString)
             Finally
                 dataAdapter.Dispose()
             End Try
@@ -1144,7 +1139,7 @@ Public Class CDiario
     ''' </summary>
     Public Shared Function Apostrofe(ByVal e1 As Object) As String
         If e1 Is DBNull.Value Then e1 = ""
-        e1 = CStr("'") + e1 + CStr("'")
+        e1 = "'" + e1 + "'"
         Return CStr(e1)
     End Function
     ''' <summary>
@@ -1188,7 +1183,6 @@ Public Class CDiario
         Catch ex As Exception
             Return 0
         End Try
-        Dim numReg As Integer
         Dim asiento1 As Integer
         ' The base for numbering. A line whose first field is 3 gets entry ultAsiento + 3, for
         ' example 120 + 3 = 123. The parameter ultAsiento is then reused for the current entry
@@ -1200,7 +1194,7 @@ Public Class CDiario
         Dim tamCampos() As Integer = {6, 8, 12, 12, 16, 25, 16, 8, 16, 5, 5, 10, 3, 6, 1, 6, 1, 6, 16, 16, 16, 1, 1, 4, 5, 16, 1, 16, 16, 16, 1, 10}
         Dim tamAcumFields(tamCampos.Length) As Integer
         Dim vFields(tamCampos.Length) As String
-        Dim strCnx() As String
+        Dim values() As String
         Dim i As Integer
         ' tamAcumFields(k) is the offset where field k starts: 0, 6, 14, 26, 38, 54, 79 and so on.
         ' Mid is 1-based, so field 1 is read from character 7 for 8 characters.
@@ -1211,13 +1205,10 @@ Public Class CDiario
                 tamAcumFields(i + 1) += tamAcumFields(i)
             End If
         Next i
-        numReg = tamAcumFields(i - 1)
 
         Dim conn As OleDbConnection = Nothing
 
-        Dim frmt2 As New System.Globalization.CultureInfo("es-ES")
         Dim trans As OleDbTransaction = Nothing
-        Dim dataset As New DataSet()
         Dim updatedRows As Integer = 0
 
         Try
@@ -1227,7 +1218,6 @@ Public Class CDiario
             ' before it.
             trans = conn.BeginTransaction(System.Data.IsolationLevel.ReadUncommitted)
             Dim linea As String
-            Dim strSQLInsert, strSQLMsg As String
             For j As Integer = 0 To fromFile.Length - 1
                 linea = fromFile(j)
 
@@ -1244,28 +1234,18 @@ Public Class CDiario
                 If InStr(LCase(moneda), "peseta") Then
                     ' The array order is fixed: Empresa, Asiento, Fecha, Subcuenta, Contrapartida,
                     ' Factura, BaseIva, TipoIva, TipoRecEq, Debe, Concepto, Haber, Documento.
-                    ' strCnx is read by these indices below.
-                    Dim values As String() = New String() {emp.ToString, ultAsiento.ToString, pre(vFields(1)), num(vFields(2)), pre(vFields(3)), num(vFields(7)), num(vFields(8)), num(vFields(9)), num(vFields(10)), num(vFields(4)), pre(vFields(5)), num(vFields(6)), num(vFields(11))}
-                    strCnx = values
+                    ' values is read by these indices below.
+                    values = New String() {emp.ToString, ultAsiento.ToString, pre(vFields(1)), num(vFields(2)), pre(vFields(3)), num(vFields(7)), num(vFields(8)), num(vFields(9)), num(vFields(10)), num(vFields(4)), pre(vFields(5)), num(vFields(6)), num(vFields(11))}
                 Else
-                    Dim values As String() = New String() {emp.ToString, ultAsiento.ToString, pre(vFields(1)), num(vFields(2)), pre(vFields(3)), num(vFields(7)), num(vFields(29)), num(vFields(9)), num(vFields(10)), num(vFields(27)), pre(vFields(5)), num(vFields(28)), num(vFields(11))}
-                    strCnx = values
+                    values = New String() {emp.ToString, ultAsiento.ToString, pre(vFields(1)), num(vFields(2)), pre(vFields(3)), num(vFields(7)), num(vFields(29)), num(vFields(9)), num(vFields(10)), num(vFields(27)), pre(vFields(5)), num(vFields(28)), num(vFields(11))}
                 End If
-                strSQLInsert = "INSERT INTO [diario] " & _
-                 " (Empresa,Asiento,Fecha,Subcuenta,Contrapartida,Factura,BaseIva,TipoIVA,TipoRecEq,Debe,Concepto,Haber,Documento) " & _
-                 " VALUES (@1@,@2@,@3@,@4@,@5@,@6@,@7@,@8@,@9@,@10@,@11@,@12@,@13@)"
-
-                strSQLMsg = strSQLInsert
-                For i = 0 To strCnx.Length - 1
-                    strSQLInsert = Replace(strSQLInsert, "@" & i + 1 & "@", strCnx(i))
-                Next i
                 Dim d As New CDiario
                 Dim bOk As Boolean = True
                 ' TryParse writes straight into the properties, and VB copies the result back into
                 ' each one, so every parsed value passes through its setter. A failure only clears
                 ' bOk; the line is rejected further down.
-                If Not Integer.TryParse(strCnx(0), d.emp) Then bOk = False
-                If Not Integer.TryParse(strCnx(1), d.asiento) Then bOk = False
+                If Not Integer.TryParse(values(0), d.emp) Then bOk = False
+                If Not Integer.TryParse(values(1), d.asiento) Then bOk = False
 
                 Dim aa As String
                 Dim mm As String
@@ -1273,7 +1253,7 @@ Public Class CDiario
                 Dim ano As Integer
                 Dim mes As Integer
                 Dim dia As Integer
-                aa = strCnx(2)
+                aa = values(2)
                 Integer.TryParse(Mid(aa, 1, 4), ano)
                 Integer.TryParse(Mid(aa, 5, 2), mes)
                 Integer.TryParse(Mid(aa, 7), dia)
@@ -1281,42 +1261,42 @@ Public Class CDiario
                 ' constructor then throws, and the outer catch rolls back the whole import.
                 d.fecha = New Date(ano, mes, dia)
 
-                If Not Integer.TryParse(strCnx(3), d.subcuenta) Then bOk = False
+                If Not Integer.TryParse(values(3), d.subcuenta) Then bOk = False
 
-                d.contrapartida = strCnx(4)
-                aa = strCnx(5)
+                d.contrapartida = values(4)
+                aa = values(5)
                 aa = Replace(aa, "  ", " ")
                 If aa = " " Then aa = "0"
                 ' Numeric text comes from num(), already written with a dot, so it is parsed with
                 ' the same en-US culture.
                 If Not Integer.TryParse(aa, Globalization.NumberStyles.Number, us, d.factura) Then bOk = False
 
-                aa = strCnx(6)
+                aa = values(6)
                 aa = Replace(aa, "  ", " ")
                 If aa = " " Then aa = "0"
                 If Not Double.TryParse(aa, Globalization.NumberStyles.Number, us, d.BaseIva) Then bOk = False
-                aa = strCnx(7)
+                aa = values(7)
                 aa = Replace(aa, "  ", " ")
                 If aa = " " Then aa = "0"
                 If Not Double.TryParse(aa, Globalization.NumberStyles.Number, us, d.TipoIva) Then bOk = False
-                aa = strCnx(8)
+                aa = values(8)
                 aa = Replace(aa, "  ", " ")
                 If aa = " " Then aa = "0"
                 If Not Single.TryParse(aa, Globalization.NumberStyles.Number, us, d.TipoRecEq) Then bOk = False
-                aa = strCnx(9)
+                aa = values(9)
                 aa = Replace(aa, "  ", " ")
                 If aa = " " Then aa = "0"
                 If Not Double.TryParse(aa, Globalization.NumberStyles.Number, us, d.Debe) Then bOk = False
                 ' The setters cut Concepto to 25 and contrapartida to 12 characters, the widths of
                 ' fields 5 and 3 in the file.
-                d.Concepto = strCnx(10)
-                aa = strCnx(11)
+                d.Concepto = values(10)
+                aa = values(11)
                 aa = Replace(aa, "  ", " ")
                 If aa = " " Then aa = "0"
                 If Not Double.TryParse(aa, Globalization.NumberStyles.Number, us, d.Haber) Then bOk = False
 
                 ' CInt throws on non-numeric text, which ends in the outer catch.
-                d.Documento = CInt(strCnx(12))
+                d.Documento = CInt(values(12))
 
                 ' Lines with T in field 30 are never inserted, only checked. The debit and credit
                 ' fields of the chosen currency must read exactly "0.00", and field 2 must be one
@@ -1401,7 +1381,6 @@ Public Class CDiario
     Public Shared Function BorrarUnEjercicio(ByVal u As CUsuario, ByVal numEmp As Integer, ByRef sErr As String) As Boolean
         Dim i As Integer
         Dim conn As OleDbConnection = Nothing
-        Dim dataset As DataSet = Nothing
         Dim trans As OleDbTransaction = Nothing
         Dim ret As Boolean = False
         Try
@@ -1421,7 +1400,7 @@ Public Class CDiario
                 cmdDeleteDiario.Parameters.Add(pars(i))
             Next i
             cmdDeleteDiario.Connection = conn
-            Dim rowsAffected As Integer = cmdDeleteDiario.ExecuteNonQuery()
+            cmdDeleteDiario.ExecuteNonQuery()
             trans.Commit()
             ret = True
         Catch ex As Exception
@@ -1533,9 +1512,7 @@ Public Class CDiario
             Try
                 dataAdapter.Fill(dataset, "Diario")
             Catch ex As Exception
-                Dim msg2 As String = ex.ToString
-                Dim msg As String = msg2
-                sErr &= msg
+                sErr &= ex.ToString
                 GoTo salir3
             Finally
                 dataAdapter.Dispose()
@@ -1636,9 +1613,7 @@ salir3:
         Try
             dataAdapter2.Fill(dataset, "Diario")
         Catch ex As Exception
-            Dim msg2 As String = ex.ToString
-            Dim msg As String = msg2
-            sErr &= msg
+            sErr &= ex.ToString
             conn.Close()
             GoTo salir2
         Finally
@@ -1832,7 +1807,7 @@ salir2:
                     ' The array order must follow the column list of the INSERT. Text goes through
                     ' Apostrofe, numbers through num for a dot decimal separator.
                     Dim values As String() = New String() _
-                            {CStr(numEmp.ToString), CStr(asiento.ToString) _
+                            {numEmp.ToString, asiento.ToString _
                              , Apostrofe(fecha), num(subcuenta), Apostrofe(contrapartida), num(factura), num(BaseIVA), num(tipoIva), num(tipoRecEq) _
                              , num(debe), Apostrofe(concepto), num(haber)}
                     selection = "INSERT INTO [diario] " & _
@@ -1845,9 +1820,8 @@ salir2:
                     Next j
 
                     Dim cmd As New OleDbCommand(selection, conn, trans)
-                    Dim rowsAffected As Integer
                     Try
-                        rowsAffected = cmd.ExecuteNonQuery()
+                        cmd.ExecuteNonQuery()
                     Catch ex As Exception
                         trans.Rollback()
                         sErr = "Error en Asiento de Regularización:" & vbNewLine & selection & vbNewLine & ex.ToString
@@ -1893,7 +1867,7 @@ salir2:
             tipoIva1 = 0
             tipoRecEq1 = 0
             Dim values2 As String() = New String() _
-                            {CStr(numEmp.ToString), CStr(asiento3.ToString) _
+                            {numEmp.ToString, asiento3.ToString _
                             , Apostrofe(fecha1), num(subcuenta3), Apostrofe(contrapartida1), num(factura1), num(BaseIVA1), num(tipoIva1), num(tipoRecEq1) _
                             , num(debeRegs), Apostrofe(concepto1), num(haberRegs)}
             selection = "INSERT INTO [diario] " & _
@@ -1904,9 +1878,8 @@ salir2:
             Next i
 
             Dim cmd3 As New OleDbCommand(selection, conn, trans)
-            Dim rowsAffected2 As Integer
             Try
-                rowsAffected2 = cmd3.ExecuteNonQuery()
+                cmd3.ExecuteNonQuery()
             Catch ex As Exception
                 trans.Rollback()
                 sErr = "Error en Asiento de Regularización:" & vbNewLine & selection & vbNewLine & ex.ToString
@@ -1981,7 +1954,7 @@ salir2:
 
 
                     Dim values3 As String() = New String() _
-                            {CStr(numEmp.ToString), CStr(asiento2.ToString) _
+                            {numEmp.ToString, asiento2.ToString _
                              , Apostrofe(fecha1), num(subcuenta3), Apostrofe(contrapartida1), num(factura1), num(BaseIVA1), num(tipoIva1), num(tipoRecEq1) _
                              , num(debe), Apostrofe(concepto1), num(haber)}
                     selection = "INSERT INTO [diario] " & _
@@ -1992,11 +1965,10 @@ salir2:
                     Next j
 
                     Dim cmd2 As New OleDbCommand(selection, conn, trans)
-                    Dim rowsAffected As Integer
                     ' Lines with both amounts zero are not written.
                     If debe <> 0 OrElse haber <> 0 Then
                         Try
-                            rowsAffected = cmd2.ExecuteNonQuery()
+                            cmd2.ExecuteNonQuery()
                         Catch ex As Exception
                             trans.Rollback()
                             sErr = "Error en Asiento de Cierre:" & vbNewLine & selection & vbNewLine & ex.ToString
@@ -2026,7 +1998,7 @@ salir2:
                     ' cleared. Example: a debit balance of 2000 closes with Haber 2000 and opens
                     ' with Debe 2000.
                     Dim values4 As String() = New String() _
-                             {CStr(numEmpApertura.ToString), CStr(asiento2.ToString) _
+                             {numEmpApertura.ToString, asiento2.ToString _
                              , Apostrofe(fecha2), num(subcuenta2), Apostrofe(contrapartida2), num(factura2), num(BaseIVA2), num(tipoIva2), num(tipoRecEq2) _
                              , num(haber), Apostrofe(concepto2), num(debe)}
                     selection = "INSERT INTO [diario] " & _
@@ -2037,10 +2009,9 @@ salir2:
                     Next j
 
                     Dim cmd4 As New OleDbCommand(selection, conn, trans)
-                    Dim rowsAffected2b As Integer
                     If debe <> 0 OrElse haber <> 0 Then
                         Try
-                            rowsAffected2b = cmd4.ExecuteNonQuery()
+                            cmd4.ExecuteNonQuery()
                         Catch ex As Exception
                             trans.Rollback()
                             sErr = "Error en Asiento de Apertura:" &
@@ -2078,7 +2049,7 @@ salir2:
             tipoIva1 = 0
             tipoRecEq1 = 0
             Dim values5 As String() = New String() _
-                            {CStr(numEmp.ToString), CStr(asiento3.ToString) _
+                            {numEmp.ToString, asiento3.ToString _
                             , Apostrofe(fecha1), num(subcuenta3), Apostrofe(contrapartida1), num(factura1), num(BaseIVA1), num(tipoIva1), num(tipoRecEq1) _
                             , num(debeRegs), Apostrofe(concepto1), num(haberRegs)}
             selection = "INSERT INTO [diario] " & _
@@ -2089,10 +2060,9 @@ salir2:
             Next i
 
             Dim cmd5 As New OleDbCommand(selection, conn, trans)
-            Dim rowsAffected3 As Integer
             If debeRegs <> 0 OrElse haberRegs <> 0 Then
                 Try
-                    rowsAffected3 = cmd5.ExecuteNonQuery()
+                    cmd5.ExecuteNonQuery()
                 Catch ex As Exception
                     trans.Rollback()
                     sErr = "Error en Asiento de Cierre:" & vbNewLine & selection & vbNewLine & ex.ToString
@@ -2138,7 +2108,7 @@ salir2:
             tipoIva1 = 0
             tipoRecEq1 = 0
             Dim values6 As String() = New String() _
-                            {CStr(numEmpApertura.ToString), CStr(asApert.ToString) _
+                            {numEmpApertura.ToString, asApert.ToString _
                             , Apostrofe(fchApe), num(cta), Apostrofe(contrapartida1), num(factura1), num(BaseIVA1), num(tipoIva1), num(tipoRecEq1) _
                             , num(haberApe), Apostrofe(concApe), num(debeApe)}
             selection = "INSERT INTO [diario] " & _
@@ -2149,10 +2119,9 @@ salir2:
             Next i
 
             Dim cmdApe As New OleDbCommand(selection, conn, trans)
-            Dim rowsAffected4 As Integer
             If debeApe <> 0 OrElse haberApe <> 0 Then
                 Try
-                    rowsAffected4 = cmdApe.ExecuteNonQuery()
+                    cmdApe.ExecuteNonQuery()
                 Catch ex As Exception
                     trans.Rollback()
                     sErr = "Error en el asiento de apertura:" & vbNewLine & selection
@@ -2166,7 +2135,7 @@ salir2:
                         " WHERE Empresa=" & numEmp.ToString
             Dim cmdUpdate As New OleDbCommand(selection, conn, trans)
             Try
-                Dim rowsAffected5 As Integer = cmdUpdate.ExecuteNonQuery()
+                cmdUpdate.ExecuteNonQuery()
             Catch ex As Exception
                 trans.Rollback()
                 sErr = "Error en Asiento de Apertura:" & vbNewLine & selection & vbNewLine & ex.ToString
@@ -2246,7 +2215,7 @@ salir:
                         " WHERE Empresa=" & numEmp.ToString
             Dim cmdUpdate As New OleDbCommand(selection, conn, trans)
             Try
-                Dim rowsAffected5 As Integer = cmdUpdate.ExecuteNonQuery()
+                cmdUpdate.ExecuteNonQuery()
             Catch ex As Exception
                 trans.Rollback()
                 sErr = "Se produjo un error cancelando el cierre (en el asiento de apertura): " & _
