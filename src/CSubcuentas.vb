@@ -40,16 +40,14 @@ Public Class CSubcuentas
     Optional ByVal tr As OleDb.OleDbTransaction = Nothing) As Boolean
 
         Dim b As Boolean = False
-        Dim trIsNothing As Boolean
+        Dim connFromCaller As Boolean
 
         Try
 
-            ' The name trIsNothing is misleading: it ends up True exactly when the caller supplied
-            ' the connection.
-            trIsNothing = True
+            connFromCaller = True
 
             If objConn Is Nothing Then
-                trIsNothing = False
+                connFromCaller = False
 
                 objConn = New System.Data.OleDb.OleDbConnection(u.sconncontajunfor(""))
                 objConn.Open()
@@ -71,7 +69,7 @@ Public Class CSubcuentas
                 ' A command on a connection with a pending local transaction must carry that
                 ' transaction, or ExecuteNonQuery throws. So a caller-supplied connection always
                 ' gets tr bound here.
-                If (trIsNothing) Then
+                If (connFromCaller) Then
                     objCmd = New OleDbCommand(instruc, objConn, tr)
                 End If
 
@@ -121,7 +119,7 @@ Public Class CSubcuentas
                     Exit While
                 End If
 
-                If (Not trIsNothing) Then
+                If (Not connFromCaller) Then
                     objConn.Close()
                 End If
 
@@ -144,7 +142,7 @@ Public Class CSubcuentas
 
                 Dim objCmd As OleDbCommand = New OleDbCommand(instruc)
 
-                If (trIsNothing) Then
+                If (connFromCaller) Then
                     objCmd = New OleDbCommand(instruc, objConn, tr)
                 End If
 
@@ -183,7 +181,7 @@ Public Class CSubcuentas
 
                 res = objCmd.ExecuteNonQuery()
 
-                If (Not trIsNothing) Then
+                If (Not connFromCaller) Then
                     objConn.Close()
                 End If
 
@@ -202,7 +200,7 @@ Public Class CSubcuentas
 
                 Dim objCmd As OleDbCommand = New OleDbCommand(instruc)
 
-                If (trIsNothing) Then
+                If (connFromCaller) Then
                     objCmd = New OleDbCommand(instruc, objConn, tr)
                 End If
 
@@ -221,7 +219,7 @@ Public Class CSubcuentas
 
                 res = objCmd.ExecuteNonQuery()
 
-                If (Not trIsNothing) Then
+                If (Not connFromCaller) Then
                     objConn.Close()
                 End If
 
@@ -244,7 +242,7 @@ NextPart:
             ' repeats through the class.
             Throw New Exception(ex.ToString)
         Finally
-            If Not trIsNothing AndAlso objConn IsNot Nothing Then objConn.Close()
+            If Not connFromCaller AndAlso objConn IsNot Nothing Then objConn.Close()
         End Try
 
 ' The label sits outside the Try, so the GoTo FinFn jumps leave the Try block directly.
@@ -336,8 +334,7 @@ FinFn:
 
             Dim q1 = From cur As CEmp In CEmp.BLemp _
                     Where cur.Empresa = empEjer - 1
-            Dim anyEjeriorAbierto As Boolean = False
-            Dim ultEjer As Integer
+            Dim ejerAnteriorAbierto As Boolean = False
 
             If q.Count = 0 Then
 
@@ -351,14 +348,11 @@ FinFn:
                     If ejer.EjerCerrado = True Then
                         Exit For
                     End If
-                    ultEjer = ejer.Empresa
-                    anyEjeriorAbierto = True
+                    ejerAnteriorAbierto = True
                     Exit For
                 Next
             End If
 
-
-            Dim objDA As OleDbDataAdapter = New OleDbDataAdapter()
 
             objConn = New System.Data.OleDb.OleDbConnection(u.sconncontajunfor(""))
             objConn.Open()
@@ -403,8 +397,6 @@ FinFn:
                 Throw New Exception("No se halló la subcuenta.")
             End If
 
-            Dim count As Integer = objDS1.Tables(0).Rows.Count
-
             For i = 0 To objDS1.Tables(0).Rows.Count - 1
 
                 Dim sC = New CSubcuentas
@@ -425,7 +417,7 @@ FinFn:
                 If empEjer > 0 Then
                     sC.getSaldoCtas(u, empEjer)
 
-                    If anyEjeriorAbierto Then
+                    If ejerAnteriorAbierto Then
                         ' The previous year is addressed as empEjer - 1, so years must be numbered
                         ' consecutively.
                         sC.getSaldoCtasEjerAnterior(u, empEjer - 1)
@@ -463,14 +455,10 @@ FinFn:
         Dim ret() As Integer = {}
         Dim objConn As OleDb.OleDbConnection = Nothing
 
-        Dim Subcuentas = New System.ComponentModel.BindingList(Of CSubcuentas)
-
         Try
 
             'First get last ejer in use
             'call getemp
-
-            Dim objDA As OleDbDataAdapter = New OleDbDataAdapter()
 
             objConn = New System.Data.OleDb.OleDbConnection(u.sconncontajunfor(""))
             objConn.Open()
@@ -609,8 +597,6 @@ FinFn:
             'First get last ejer in use
             'call getemp
 
-            Dim objDA As OleDbDataAdapter = New OleDbDataAdapter()
-
             objConn = New System.Data.OleDb.OleDbConnection(u.sconncontajunfor(""))
             objConn.Open()
 
@@ -639,9 +625,7 @@ FinFn:
                 objDa1.Fill(objDS1, "Subcuentas")
 
             Catch ex As Exception
-                Dim err = ex.ToString
-                Dim err1 = err
-                Throw New Exception(err)
+                Throw New Exception(ex.ToString)
             Finally
                 objDa1.Dispose()
             End Try
@@ -649,8 +633,6 @@ FinFn:
             If (objDS1.Tables.Count = 0) Then
                 Throw New Exception("No se halló la subcuenta.")
             End If
-
-            Dim count As Integer = objDS1.Tables(0).Rows.Count
 
             For i = 0 To 0
 
@@ -834,7 +816,7 @@ FinFn:
             ' Positional order: empresa first, then Subcuenta, as in the WHERE clause.
             p(0) = New OleDbParameter("@empresa", OleDbType.Numeric)
             p(0).Value = empEjer1
-            p(1) = New OleDbParameter("@Subuenta", OleDbType.Numeric)
+            p(1) = New OleDbParameter("@Subcuenta", OleDbType.Numeric)
             p(1).Value = subcuenta
 
             For i = 0 To p.Length - 1
@@ -909,7 +891,7 @@ next1:
 
             p(0) = New OleDbParameter("@empresa", OleDbType.Numeric)
             p(0).Value = empEjerAnt
-            p(1) = New OleDbParameter("@Subuenta", OleDbType.Numeric)
+            p(1) = New OleDbParameter("@Subcuenta", OleDbType.Numeric)
             p(1).Value = subcuenta
 
             For i = 0 To p.Length - 1
@@ -1154,8 +1136,6 @@ next1:
             'First get last ejer in use
             'call getemp
 
-            Dim objDA As OleDbDataAdapter = New OleDbDataAdapter()
-
             objConn = New System.Data.OleDb.OleDbConnection(u.sconncontajunfor(""))
             objConn.Open()
 
@@ -1216,16 +1196,12 @@ FinFn:
     Public Shared Function ImportarSubcuentas(ByVal u As CUsuario, ByVal fromFile() As String, ByRef sErr As String) As Integer
 
         Dim objConn As OleDb.OleDbConnection = Nothing
-        Dim idioma As Globalization.CultureInfo
-        idioma = New Globalization.CultureInfo("es-ES")
 
         Dim tr As OleDbTransaction = Nothing
 
         Dim anchos() As Integer
-        Dim datasetA1 As System.Data.DataSet
 
         Dim ret As Integer = 0
-        datasetA1 = New System.Data.DataSet
 
         Try
 
