@@ -435,26 +435,25 @@ Public Class CEmp
         Dim conn As OleDbConnection = Nothing
             Try
 
-                Dim da As New OleDbDataAdapter
             conn = New OleDbConnection(u.sconncontajunfor(mappath))
                 conn.Open()
 
-                Dim ocmd As New OleDbDataAdapter
+                Dim adp As New OleDbDataAdapter
 
                 Dim strSQL As String
             strSQL = "SELECT * FROM Empresas "
-            Dim ocmd1 As New OleDbCommand(strSQL, conn)
+            Dim cmd As New OleDbCommand(strSQL, conn)
 
-            ocmd.SelectCommand = ocmd1
+            adp.SelectCommand = cmd
 
                 Dim dsContasConta As New DataSet
                 Try
 
-                ocmd.Fill(dsContasConta, "Empresas")
+                adp.Fill(dsContasConta, "Empresas")
                 Catch excSQL As Exception
                 Throw excSQL
             Finally
-                    ocmd.Dispose()
+                    adp.Dispose()
                 End Try
 
 
