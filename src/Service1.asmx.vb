@@ -38,11 +38,11 @@ Public Class Service1
     Dim emp As CEmp() = {}
     Try
             Try
-                Dim listeners() As String = Directory.GetFiles(Path.Combine(Path.GetTempPath, "ContaCynebexWebService"))
-                For Each deleteFile As String In listeners
+                Dim tempFiles() As String = Directory.GetFiles(Path.Combine(Path.GetTempPath, "ContaCynebexWebService"))
+                For Each deleteFile As String In tempFiles
                     Try : File.Delete(deleteFile) : Catch ex As Exception : End Try
                 Next
-            Catch bucle As Exception : End Try
+            Catch ex As Exception : End Try
             If Not CUsuario.getPermisosContaCynebex(usuario) Then Throw New Exception("Usuario o contrasenya no válido.")
             emp= cemp.getEmp(usuario,"")
         Catch ex As Exception
@@ -189,7 +189,6 @@ Public Function GetRutaContaCynebex(usuario As CUsuario) As String
 
   <WebMethod()> _
   Public Function DownloadContaCynebex2(usuario As CUsuario) As Byte()
-    Dim cDwn As New CDwnLoad
     Dim ret() As Byte = {}
 
 
@@ -198,10 +197,9 @@ Public Function GetRutaContaCynebex(usuario As CUsuario) As String
             Dim stmp() As String = Split(usuario.sconncontajunfor, "=")
       Dim ContaCynebexPath As String = stmp(stmp.Length - 1)
 
-      Dim filename As String =ContaCynebexPath
       ' The ContentType for Binary Content is "APPLICATION/OCTET-STREAM"
       Current.Response.ContentType = "APPLICATION/OCTET-STREAM"
-      Dim disHeader As String = "Attachment; Filename=""" + filename + """"
+      Dim disHeader As String = "Attachment; Filename=""" + ContaCynebexPath + """"
       Current.Response.AppendHeader("Content-Disposition", disHeader)
       Dim fi As New FileInfo(ContaCynebexPath)
       ' The file is the result, which the SOAP response carries base64-encoded
