@@ -97,8 +97,6 @@ Public Class CUsuario
     End Property
 
     Friend Shared Function getPermisosContaCynebex(ByRef usuario As CUsuario) As Boolean
-        Dim bResult As Boolean = False
-
         Try
             Return CUser.getPermisosContaCynebex(usuario)
         Catch ex As Exception
@@ -111,13 +109,9 @@ Public Class CUsuario
         Dim nRowsAffected As Integer = 0
 
         Try
-            Dim bResult As Boolean = False
-
             'Establecemos la conexión con la bd de usuarios  de FraConta.
             CnxWebFraContaUsers = New OleDbConnection(CUser.sWebFraContaUsers())
             CnxWebFraContaUsers.Open()
-
-            Dim adp As New OleDbDataAdapter
 
             Dim SQLtext As String = "UPDATE Users SET Config=?  WHERE user=? AND psw=?;" 'actualizar el campo config en la tabla Users
 
@@ -185,7 +179,7 @@ Public Class CUsuario
                 Throw New Exception("Los datos del usuario no obtuvieron ninguna fila." & vbCrLf & SQLtext & vbCrLf & selectCMD.CommandText)
             End If
 
-            usuario.config = CUser.o(CUser.o(ds.Tables(0).Rows(0)("config")))
+            usuario.config = CUser.o(ds.Tables(0).Rows(0)("config"))
 
             Try
                 adp.Dispose()
@@ -216,7 +210,6 @@ Public Class CUsuario
         End Function
 
         Friend Shared Function getPermisosContaCynebex(ByRef usuario As CUsuario) As Boolean
-            Dim bResult As Boolean = False
             Dim user As CUsuarioService
 
             Try

@@ -49,9 +49,6 @@ Partial Class download
         ' Add the file size into the response header information.
         HttpContext.Current.Response.AddHeader("Content-Length", fil.Length)
 
-        Dim extension() As String = Split(filename, ".")
-        Dim sExtension As String = extension(extension.Length - 1)
-
         If InStr(filename, ".pdf") Then
             HttpContext.Current.Response.ContentType = "application/octet-stream"
         Else
