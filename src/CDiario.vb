@@ -1248,8 +1248,6 @@ Public Class CDiario
                 If Not Integer.TryParse(values(1), d.asiento) Then bOk = False
 
                 Dim aa As String
-                Dim mm As String
-                Dim dd As String
                 Dim ano As Integer
                 Dim mes As Integer
                 Dim dia As Integer
